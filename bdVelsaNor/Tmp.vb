@@ -1,0 +1,2 @@
+Namespace bdVelsaNor
+End Namespace
