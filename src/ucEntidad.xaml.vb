@@ -104,6 +104,9 @@ Public Class ucEntidad
         gcRecaudaciones.ItemsSource = en.recaudaciones.OrderBy(Function(x) x.FechaContable)
         gcConciliaciones.ItemsSource = en.conciliaciones.OrderBy(Function(x) x.FechaContable)
         gcTalonarios.ItemsSource = en.talonarios
+        ' No member holds these totals; discarded rows (Estado 1) stay out, as in the balances.
+        teTotalLiquidacion.EditValue = en.liquidaciones.Where(Function(x) x.Estado <> 1).Sum(Function(x) x.Importe)
+        teTotalRecaudacion.EditValue = en.recaudaciones.Where(Function(x) x.Estado <> 1).Sum(Function(x) x.Importe)
         Return Estado
 
     End Function
@@ -143,8 +146,8 @@ Public Class ucEntidad
                         Comun.AbrirAP(New ucLiquidacion(id), "")
                     Case "idconciliacion"
                         If DirectCast(gcLiquidaciones.SelectedItems(0), bdVelsaNor.liquidaciones).idConciliacion IsNot Nothing Then
-                            Dim vc As New ucLiquidaciones
-                            Comun.AbrirAP(New ucLiquidaciones, "")
+                            Dim vc As Integer = DirectCast(gcLiquidaciones.SelectedItems(0), bdVelsaNor.liquidaciones).idConciliacion
+                            Comun.AbrirAP(New ucConciliacion(vc), "")
                         End If
                 End Select
             Case "gcrecaudaciones"

@@ -212,7 +212,7 @@ Public Class ucFacturasPendientes
                         AbrirAP(ventana, "")
                     Case "idconciliacion"
                         Dim ventana As tsUserControl = Nothing
-                        ventana = New ucConciliacion(Nothing)
+                        ventana = New ucConciliacion(laLiquidacion.idConciliacion)
                         AbrirAP(ventana, "")
                     Case "entidades.nombre", "entidades.identidadorigen"
                         Dim ventana As tsUserControl = Nothing

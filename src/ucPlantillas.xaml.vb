@@ -32,7 +32,7 @@ Public Class ucPlantillas
 
 
     Private Sub tvPlantillas_InitNewRow(sender As Object, e As InitNewRowEventArgs)
-        gc.SetCellValue(e.RowHandle, "Oculto", False)
+        gc.SetCellValue(e.RowHandle, "Oculta", False)
         gc.SetCellValue(e.RowHandle, "TipoListado", False)
 
     End Sub

@@ -269,7 +269,7 @@ Partial Public Class ucRecaudacion
         Select Case EstadoNuevo
             Case EstadosAplicacion.Existente
                 If rec.idConciliacion IsNot Nothing AndAlso rec.conciliaciones.idFactura IsNot Nothing Then
-                    EstableceSoloLectura(False)
+                    EstableceSoloLectura(True)
                 End If
             Case EstadosAplicacion.Nuevo
                 ' A new record always starts in state Ninguno.

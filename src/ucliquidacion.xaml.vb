@@ -306,7 +306,7 @@ Public Class ucLiquidacion
     End Sub
     Private Sub hlConciliacion_Click(sender As Object, e As RoutedEventArgs)
         Dim idconc As Integer = DirectCast(sender.tag, Integer)
-        Dim uc As New ucConciliacion
+        Comun.AbrirAP(New ucConciliacion(idconc), "")
     End Sub
     Private Sub hlConductor_Click(sender As Object, e As RoutedEventArgs)
         Dim ident As Integer = DirectCast(sender.tag, Integer)
@@ -416,7 +416,7 @@ Public Class ucLiquidacion
                     Dim ni As Integer = lt.NumeroInicial
                     lt.NumeroBilletes = nfb - ni + 1
                     CalculaImporte(lt)
-                Case "idtarifa"
+                Case "idtalonario"
                     CalculaImporte(lt)
 
             End Select
