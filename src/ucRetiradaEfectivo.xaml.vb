@@ -6,7 +6,6 @@ Imports DevExpress.XtraPrinting
 Imports DevExpress.XtraReports.UI
 Imports GestionVelsaNor.Comun
 Imports bd = bdVelsaNor
-Imports tsl5 = tsl5
 
 Public Class ucRetiradaEfectivo
 	Dim bd As bdVelsaNor.velsanorEntities
