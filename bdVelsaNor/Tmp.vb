@@ -1,2 +1,0 @@
-Namespace bdVelsaNor
-End Namespace
