@@ -187,9 +187,10 @@ Namespace bdVelsaNor
         End Function
 
         ' SQL Server connection string from a tsl5 descriptor; Servidor may already carry ",puerto".
+        ' The setting VELSANOR_SERVIDOR (environment), when present, replaces the server the program names.
         Function Cadena(cfg As BBDD) As String
             Dim b As New SqlConnectionStringBuilder With {
-                .DataSource = If(cfg.Puerto > 0, cfg.Servidor & "," & cfg.Puerto, cfg.Servidor),
+                .DataSource = If(Environment.GetEnvironmentVariable("VELSANOR_SERVIDOR"), If(cfg.Puerto > 0, cfg.Servidor & "," & cfg.Puerto, cfg.Servidor)),
                 .InitialCatalog = cfg.DataBase, .UserID = cfg.Usuario, .Password = cfg.Password,
                 .MultipleActiveResultSets = True}
             Return b.ConnectionString
