@@ -27,6 +27,21 @@ Partial Public Class Comun
 
     Public Shared Property dg As DocumentGroup
 
+    Friend Shared Sub AbrirAP(uc As tsWPF.tsUserControl, OtrosParametros As String)
+        FuncionesDinamicas.AbrirAP(uc, OtrosParametros)
+    End Sub
+
+    ' Records an error no screen handled; the caller shows its own message.
+    Friend Shared Sub ErrorNoControladoAp(ex As Exception)
+        Registro.Escribe(ex.ToString)
+    End Sub
+
+    ' Lays out a screen that opens at the zoom the signed-in user saved.
+    Friend Shared Sub Diseño(uc As tsWPF.tsUserControl)
+        Dim escala = bdVelsaNor.Utilidades.NuevaConexion(dcn.BasesDatos(0)).usuarios.First(Function(u) u.idUsuario = bdVelsaNor.Utilidades.idUsuario).Escala
+        If escala > 0 Then uc.LayoutTransform = New Windows.Media.ScaleTransform(escala, escala)
+    End Sub
+
     ''' <summary>
     ''' Resolves rights by permission id. A user's own authorisation takes priority over the
     ''' group's, and if neither exists every right is False. First throws if idUsuario has no row in

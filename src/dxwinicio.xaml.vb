@@ -294,7 +294,7 @@ Public Class dxwInicio
       End If
 
     Catch ex As Exception
-      Diagnostics.Debug.WriteLine(ex.Message)
+      System.Diagnostics.Debug.WriteLine(ex.Message)
     End Try
   End Sub
 

@@ -94,8 +94,8 @@ Public Class ucCambioContrasenna
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
-        Dim p As Permisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", bdVelsaNor.Utilidades.idUsuario)
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
+        Dim p As tsWPF.Permisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", bdVelsaNor.Utilidades.idUsuario)
         p.Nuevos = False
         Return p
     End Function

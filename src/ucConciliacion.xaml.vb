@@ -131,8 +131,8 @@ Public Class ucConciliacion
         bd = Utilidades.NuevaConexion(dcn.BasesDatos(0), False)
         Return bd
     End Function
-    Public Overrides Function ObtienePermisos() As Permisos
-        Dim pm As Permisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", Utilidades.dsc.idUsuario)
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
+        Dim pm As tsWPF.Permisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", Utilidades.dsc.idUsuario)
         ' Deletion is always turned off on this screen, whatever the stored permissions allow.
         pm.Eliminar = False
         Return pm

@@ -63,8 +63,8 @@ Public Class ucConciliar
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
-        Dim Perm As Permisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", Utilidades.idUsuario)
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
+        Dim Perm As tsWPF.Permisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", Utilidades.idUsuario)
         ' Delete and create are forced off whatever the ADMINISTRATIVOS profile grants, so this
         ' screen never removes or adds reconciliations.
         Perm.Eliminar = False

@@ -108,7 +108,7 @@ Public Class ucEntidades
 		Return bd
 
 	End Function
-	Public Overrides Function ObtienePermisos() As Permisos
+	Public Overrides Function ObtienePermisos() As tsWPF.Permisos
 		Dim p = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", bdVelsaNor.Utilidades.idUsuario)
 		' Deleting and creating records are turned off whatever the role grants.
 		p.Eliminar = False

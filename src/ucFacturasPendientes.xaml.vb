@@ -191,8 +191,8 @@ Public Class ucFacturasPendientes
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
-        Dim Retorno As Permisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", bdVelsaNor.Utilidades.idUsuario)
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
+        Dim Retorno As tsWPF.Permisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", bdVelsaNor.Utilidades.idUsuario)
         ' Deleting and creating are switched off whatever the role grants.
         Retorno.Eliminar = False
         Retorno.Nuevos = False

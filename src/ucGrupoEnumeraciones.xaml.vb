@@ -91,7 +91,7 @@ Public Class ucGrupoEnumeraciones
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         ' Both read and write access come from the administrators' permission for the current
         ' user.
         Return Comun.ObtienePermisos(bd, "AP.ADMINISTRADORES", Utilidades.idUsuario)

@@ -82,7 +82,7 @@ Public Class ucGruposUsuarios
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         ' Access depends on the administrators' permission for the current user, the same as
         ' the enumeration screens.
         Return Comun.ObtienePermisos(bd, "AP.ADMINISTRADORES", Utilidades.idUsuario)

@@ -549,8 +549,8 @@ Public Class ucLecturaRecaudaciones
     ''' <summary>
     ''' Delete, create and modify are always removed, whatever the stored permissions grant.
     ''' </summary>
-    Public Overrides Function ObtienePermisos() As Permisos
-        Dim p As Permisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", idUsuario)
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
+        Dim p As tsWPF.Permisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", idUsuario)
         p.Eliminar = False
         p.Nuevos = False
         p.Modificar = False

@@ -136,7 +136,7 @@ Public Class ucLiquidaciones
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
 
         ObtienePermisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", Utilidades.idUsuario)
 

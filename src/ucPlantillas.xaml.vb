@@ -371,7 +371,7 @@ Public Class ucPlantillas
         bd = Utilidades.NuevaConexion(Comun.dcn.BasesDatos(0))
         Return bd
     End Function
-    Overrides Function ObtienePermisos() As Permisos
+    Overrides Function ObtienePermisos() As tsWPF.Permisos
         ' Access to this screen follows the AP.ADMINISTRADORES permission.
         Return Comun.ObtienePermisos(bd, "AP.ADMINISTRADORES", Utilidades.idUsuario)
     End Function

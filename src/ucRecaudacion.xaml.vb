@@ -87,8 +87,8 @@ Partial Public Class ucRecaudacion
 
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
-        Dim pm As Permisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", idUsuario)
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
+        Dim pm As tsWPF.Permisos = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", idUsuario)
         ' Deletion is always disabled here, whatever the user's profile allows.
         pm.Eliminar = False
         Return pm

@@ -131,7 +131,7 @@ Public Class ucResumenVentas
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         Dim PermisosUsuario = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", bdVelsaNor.Utilidades.idUsuario)
 
         ' Deleting and creating are turned off whatever the user's ADMINISTRATIVOS permissions

@@ -171,7 +171,7 @@ Public Class ucRetiradasEfectivo
     End Function
 
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
 
         'En el caso de que se use pemisos para cada registro de la tabla de permisos, se puede incorporar en este
         'método la forma en la que se cargan los permisos procedentes de la tabla de permisos para el registro y 

@@ -92,7 +92,7 @@ Public Class ucUsuarios
 
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
 
         ' Only users holding the administrators permission get access to this screen.
         Return Comun.ObtienePermisos(bd, "AP.ADMINISTRADORES", Utilidades.idUsuario)

@@ -166,7 +166,7 @@ Public Class ucincidenciasliquidaciones
         bd = bdVelsaNor.Utilidades.NuevaConexion(Comun.dcn.BasesDatos(0), False)
         Return bd
     End Function
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         Dim p = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", bdVelsaNor.Utilidades.idUsuario)
         ' Deleting and adding are turned off whatever the stored ADMINISTRATIVOS permissions say.
         p.Eliminar = False

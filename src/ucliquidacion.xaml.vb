@@ -112,7 +112,7 @@ Public Class ucLiquidacion
         bd = Utilidades.NuevaConexion(Comun.dcn.BasesDatos(0), False)
         Return bd
     End Function
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         Dim p = Comun.ObtienePermisos(bd, "ADMINISTRATIVOS", Utilidades.dsc.idUsuario)
         ' Deletion is always off, whatever the user's permissions.
         p.Eliminar = False
