@@ -183,6 +183,15 @@ Public Class tsUserControl
                 Return False
             End If
             If Contexto Is Nothing Then Throw New InvalidOperationException("La pantalla no tiene contexto de datos (ObtieneBD).")
+            ' A new record the screen built as its DataContext joins the set of its type before it is saved.
+            Dim entrada As ObjectStateEntry = Nothing
+            If DataContext IsNot Nothing AndAlso Not Contexto.ObjectStateManager.TryGetObjectStateEntry(DataContext, entrada) Then
+                Dim tipo = ObjectContext.GetObjectType(DataContext.GetType)
+                For Each c In Contexto.MetadataWorkspace.GetItems(Of Metadata.Edm.EntityContainer)(Metadata.Edm.DataSpace.CSpace)
+                    Dim conjunto = c.BaseEntitySets.FirstOrDefault(Function(x) x.ElementType.Name = tipo.Name)
+                    If conjunto IsNot Nothing Then Contexto.AddObject(c.Name & "." & conjunto.Name, DataContext) : Exit For
+                Next
+            End If
             Contexto.SaveChanges()
             ContenedorAplicacion?.Actualiza()
             RaiseEvent DespuesGuardar(sender, e, OpcionGuardado)
