@@ -3,7 +3,7 @@ Class Application
     ' Eventos a nivel de aplicación, por ejemplo Startup, Exit o DispatcherUnhandledException
     ' se pueden controlar en este archivo.
 
-    Private Sub App_DispatcherUnhandledException(sender As Object, e As System.Windows.Threading.DispatcherUnhandledExceptionEventArgs)
+    Private Sub App_DispatcherUnhandledException(sender As Object, e As System.Windows.Threading.DispatcherUnhandledExceptionEventArgs) Handles Me.DispatcherUnhandledException
 
         MsgBox("error :" & e.Exception.Message & vbCrLf & e.Exception.StackTrace)
 

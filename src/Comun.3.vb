@@ -3,10 +3,11 @@ Imports tsl5.Extensiones
 
 Partial Public Class Comun
 
-    Friend Shared Function Conciliar(ByVal bd As bdVelsaNor.velsanorEntities) As List(Of bdVelsaNor.conciliaciones)
+    Friend Shared Function Conciliar(ByVal bd As bdVelsaNor.velsanorEntities, Optional ByRef Incidencias As List(Of IncidenciaConciliacion) = Nothing) As List(Of bdVelsaNor.conciliaciones)
         Try
             Dim conciliaciones As New List(Of bdVelsaNor.conciliaciones)
             Dim Errores As New List(Of IncidenciaConciliacion)
+            Incidencias = Errores
             ' Server time rather than the local clock, so every workstation uses the same cut-off
             ' and creation date.
             Dim Ahora = bdVelsaNor.Utilidades.AhoraSqlServer(bd)

@@ -71,6 +71,32 @@ Partial Public Class Comun
         End Try
     End Function
 
+    Friend Shared Function DescartaLiquidacionesConIncidencias(bd As bdVelsaNor.velsanorEntities, ll As List(Of bdVelsaNor.liquidaciones)) As Boolean
+        Try
+            If ll.Count = 0 Then Throw New Exception("Marque primero las liquidaciones")
+            ' The rules ucLiquidacion applies when it discards one settlement.
+            If ll.Any(Function(x) x.idConciliacion IsNot Nothing AndAlso x.conciliaciones.idFactura IsNot Nothing) Then Throw New Exception("No se puede descartar una liquidación ya incluida en una factura.")
+            If ll.Any(Function(x) x.Estado = bdVelsaNor.Estados.EstadosLiquidacion.DESCARTADO) Then Throw New Exception("Ha seleccionado liquidaciones ya DESCARTADO")
+            If DXMessageBox.Show("Va a descartar las liquidaciones seleccionadas. ¿Desea Continuar?", "Atención", MessageBoxButton.YesNo) <> MessageBoxResult.Yes Then Return False
+            For Each l In ll
+                l.Estado = bdVelsaNor.Estados.EstadosLiquidacion.DESCARTADO
+            Next
+            bd.SaveChanges()
+            ' Their reconciliations are processed again with the new states, as ucLiquidacion does.
+            Dim p As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
+            Dim pd As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
+            Dim ahora As Date = bdVelsaNor.Utilidades.AhoraSqlServer(bd).Date
+            For Each c In ll.Where(Function(x) x.idConciliacion IsNot Nothing).Select(Function(x) x.conciliaciones).Distinct.ToList
+                ProcesaConciliacion(c, p, pd, ahora)
+            Next
+            bd.SaveChanges()
+            Return True
+        Catch ex As Exception
+            DXMessageBox.Show(ex.Message, "Atención")
+            Return False
+        End Try
+    End Function
+
     Public Shared Function MarcaRetiradasComoSupervisadas(bd As bdVelsaNor.velsanorEntities, lr As List(Of bdVelsaNor.V_Recaudaciones)) As Boolean
         Try
             Dim ahora As DateTime = bdVelsaNor.Utilidades.AhoraSqlServer(bd)

@@ -4,7 +4,7 @@ Imports System.Data.Objects
 Imports DevExpress.Xpf.Core
 
 Public Class FuncionesDinamicas
-    Public Shared Sub Salir(VentanaContenedor As Window, dcfg As DatosConfiguracionCliente, dcn As DatosConexionCliente, dsc As DatosSesionCliente, OtrosParametros As String)
+    Public Shared Sub Salir(VentanaContenedor As Window, OtrosParametros As String)
         Environment.Exit(0)
     End Sub
 

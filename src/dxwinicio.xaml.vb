@@ -237,6 +237,9 @@ Public Class dxwInicio
               End If
 
               GeneraGruposNavegacion(Me.PanelNavegacion, Nothing)
+              ' Records the session and keeps it fresh for the 60-second lock rule.
+              Temporizador.Interval = 20000
+              Temporizador.Start()
             End With
             Exit Do
           Else

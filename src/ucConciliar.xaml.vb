@@ -54,7 +54,9 @@ Public Class ucConciliar
     ''' </summary>
     Public Overrides Function EstableceDCPrincipal(Optional ByVal Background As Boolean = False, Optional ByVal FuerzaNuevo As Boolean = False, Optional ByVal Refrescar As Boolean = False) As EstadosAplicacion
         ' Uses the context set in ObtieneBD, so that must run first.
-        gc.ItemsSource = Comun.Conciliar(bd)
+        Dim incidencias As List(Of IncidenciaConciliacion) = Nothing
+        gc.ItemsSource = Comun.Conciliar(bd, incidencias)
+        gcIncidencias.ItemsSource = incidencias
         Return EstadosAplicacion.Conciliar
     End Function
 

@@ -198,6 +198,15 @@ Public Class ucLiquidaciones
 
     End Sub
 
+    Private Sub ucLiquidaciones_EjecutarAccion(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, ByVal idAccion As Integer) Handles Me.EjecutarAccion
+        Select Case idAccion
+            Case 1
+                If Comun.DescartaLiquidacionesConIncidencias(bd, gc.ElementosSeleccionados.Cast(Of liquidaciones).ToList) Then
+                    ObtieneLiquidacionesAsync(bd, False)
+                End If
+        End Select
+    End Sub
+
     Private Sub btBuscar_Click(sender As Object, e As Windows.RoutedEventArgs) Handles btBuscar.Click
 
         ObtieneLiquidacionesAsync(bd, False)

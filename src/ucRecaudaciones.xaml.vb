@@ -196,7 +196,7 @@ Public Class ucRecaudaciones
     Private Sub ucRecaudaciones_EjecutarAccion(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, ByVal idAccion As Integer) Handles Me.EjecutarAccion
         Select Case idAccion
             Case 1
-                If Comun.DescartaRecaudacionesConIncidencias(bd, gc.ElementosSeleccionados.Cast(Of bdVelsaNor.recaudaciones).ToList) Then
+                If Comun.DescartaRecaudacionesConIncidencias(bd, gc.ElementosSeleccionados.Cast(Of V_Recaudaciones).Select(Function(x) x.Recaudacion).ToList) Then
                     ' The list reloads only when the discard reports success.
                     ObtieneRecaudacionesAsync(bd, False)
                 End If
