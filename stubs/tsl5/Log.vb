@@ -1,4 +1,4 @@
-' Replacement of the maker's tsl5 library: error log, and the namespaces the program imports.
+' Replacement of the maker's tsl5 library: error log.
 Imports System.IO
 
 Namespace tsl5.Log
@@ -16,20 +16,3 @@ Namespace tsl5.Log
     End Module
 End Namespace
 
-' Imported by the program with nothing used: one type each keeps the import valid.
-Namespace tsl5.Combo
-    Public Class ElementoCombo
-    End Class
-End Namespace
-Namespace tsl5.Cadenas
-    Public Class FuncionesCadenas
-    End Class
-End Namespace
-Namespace tsl5.Aplicacion
-    Public Class DatosAplicacion
-    End Class
-End Namespace
-Namespace tsl5.Login
-    Public Class DatosLogin
-    End Class
-End Namespace
