@@ -82,11 +82,12 @@ Partial Public Class Comun
                 l.Estado = bdVelsaNor.Estados.EstadosLiquidacion.DESCARTADO
             Next
             bd.SaveChanges()
-            ' Their reconciliations are processed again with the new states, as ucLiquidacion does.
+            ' Their reconciliations lose their conformity and are processed again with the new states, as ucLiquidacion does.
             Dim p As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
             Dim pd As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
             Dim ahora As Date = bdVelsaNor.Utilidades.AhoraSqlServer(bd).Date
             For Each c In ll.Where(Function(x) x.idConciliacion IsNot Nothing).Select(Function(x) x.conciliaciones).Distinct.ToList
+                c.FechaConformidad = Nothing
                 ProcesaConciliacion(c, p, pd, ahora)
             Next
             bd.SaveChanges()

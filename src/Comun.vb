@@ -36,10 +36,9 @@ Partial Public Class Comun
         Registro.Escribe(ex.ToString)
     End Sub
 
-    ' Lays out a screen that opens at the zoom the signed-in user saved.
+    ' Lays out a screen that opens. It is shown inside dxwInicio's dock, which carries the user's zoom (restored at
+    ' sign-in, saved by ucCambioContrasenna), so the screen is not scaled again.
     Friend Shared Sub Diseño(uc As tsWPF.tsUserControl)
-        Dim escala = bdVelsaNor.Utilidades.NuevaConexion(dcn.BasesDatos(0)).usuarios.First(Function(u) u.idUsuario = bdVelsaNor.Utilidades.idUsuario).Escala
-        If escala > 0 Then uc.LayoutTransform = New Windows.Media.ScaleTransform(escala, escala)
     End Sub
 
     ''' <summary>

@@ -236,6 +236,8 @@ Public Class dxwInicio
                 ApplicationThemeHelper.ApplicationThemeName = .enumeraciones.ValorAlfabetico1
               End If
 
+              ' The zoom the user saved (ucCambioContrasenna), on the dock that the zoom keys scale.
+              If .Escala > 0 Then DockLayoutManager1.LayoutTransform = New System.Windows.Media.ScaleTransform(.Escala, .Escala)
               GeneraGruposNavegacion(Me.PanelNavegacion, Nothing)
               ' Records the session and keeps it fresh for the 60-second lock rule.
               Temporizador.Interval = 20000

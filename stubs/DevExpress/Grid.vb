@@ -510,7 +510,10 @@ Namespace DevExpress.Xpf.Grid
         Private Sub AlEditar(sender As Object, e As DataGridBeginningEditEventArgs)
             Dim a As New ShowingEditorEventArgs(Columna(e.Column), e.Row.Item)
             Vista?.OnShowingEditor(a)
-            e.Cancel = a.Cancel
+            ' As in the real grid, a member that cannot be written (the last of the column's path) takes no edit.
+            Dim ruta = If(a.Column?.FieldName, ""), punto = ruta.LastIndexOf("."c)
+            Dim p = LeeValor(e.Row.Item, ruta.Substring(0, Math.Max(punto, 0)))?.GetType.GetProperty(ruta.Substring(punto + 1))
+            e.Cancel = a.Cancel OrElse (p IsNot Nothing AndAlso p.GetSetMethod Is Nothing)
         End Sub
 
         Private Sub AlTerminarFila(sender As Object, e As DataGridRowEditEndingEventArgs)

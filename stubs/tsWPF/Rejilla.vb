@@ -116,7 +116,9 @@ Public Class tsGridControl
         If Not String.IsNullOrWhiteSpace(tsGridColumnas) Then campos = tsGridColumnas.Split({";"c, ","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(x) x.Trim).ToList
         Dim prefijo = If(ColumnsUnboundPrefix, "")
         For Each c In campos.Where(Function(x) Not Columns.Any(Function(y) y.FieldName = x)).ToList
-            Columns.Add(New GridColumn With {.FieldName = c, .AllowEditing = prefijo = "" OrElse Not c.StartsWith(prefijo), .EditSettings = If(TipoCampo(tipo, c) Is GetType(Boolean), New CheckEditSettings, Nothing)})
+            Dim p = Propiedad(tipo, c)
+            ' Editable only where the last member of the path can be written (a TwoWay binding needs a setter).
+            Columns.Add(New GridColumn With {.FieldName = c, .AllowEditing = p?.GetSetMethod IsNot Nothing AndAlso (prefijo = "" OrElse Not c.StartsWith(prefijo)), .EditSettings = If(p IsNot Nothing AndAlso {GetType(Boolean), GetType(Boolean?)}.Contains(p.PropertyType), New CheckEditSettings, Nothing)})
         Next
     End Sub
 
@@ -139,11 +141,13 @@ Public Class tsGridControl
         Return t.IsPrimitive OrElse t.IsEnum OrElse t Is GetType(String) OrElse t Is GetType(Decimal) OrElse t Is GetType(Date) OrElse t Is GetType(TimeSpan)
     End Function
 
-    Private Shared Function TipoCampo(t As Type, ruta As String) As Type
+    Private Shared Function Propiedad(t As Type, ruta As String) As Reflection.PropertyInfo
+        Dim p As Reflection.PropertyInfo = Nothing
         For Each parte In ruta.Split("."c)
-            t = t?.GetProperty(parte)?.PropertyType
+            p = t?.GetProperty(parte)
+            t = p?.PropertyType
         Next
-        Return If(t Is Nothing, Nothing, If(Nullable.GetUnderlyingType(t), t))
+        Return p
     End Function
 
     Friend Shared Function LeeValor(o As Object, ruta As String) As Object
@@ -175,12 +179,14 @@ Public Class tsGridControl
         Enlaza(Celda(e.OriginalSource, fila, True), True)
     End Sub
 
-    ' A click on an identifier ("id…") or reference ("a.b") cell follows its link.
+    ' A click on a field that the screens' Enlazar handlers follow: an identifier ("id…"), a reference ("a.b"), or a
+    ' row's day, entity name or driver number.
+    Private Shared ReadOnly CamposEnlace As String() = {"fecha", "nombreentidad", "numeroconductor"}
     Private Sub ClickCelda(sender As Object, e As MouseButtonEventArgs)
         Dim fila = FilaDe(e.OriginalSource)
         If fila Is Nothing OrElse e.ClickCount <> 1 OrElse Ancestro(Of DataGridCell)(TryCast(e.OriginalSource, DependencyObject)) Is Nothing Then Return
         Dim c = Celda(e.OriginalSource, fila)
-        If c Is Nothing OrElse Not (c.Column.FieldName.Contains(".") OrElse c.Column.FieldName.StartsWith("id", StringComparison.OrdinalIgnoreCase)) Then Return
+        If c Is Nothing OrElse Not (c.Column.FieldName.Contains(".") OrElse c.Column.FieldName.StartsWith("id", StringComparison.OrdinalIgnoreCase) OrElse CamposEnlace.Contains(c.Column.FieldName.ToLower)) Then Return
         SetCurrentValue(CurrentItemProperty, fila)
         Enlaza(c, False)
     End Sub

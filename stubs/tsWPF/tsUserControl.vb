@@ -164,7 +164,7 @@ Public Class tsUserControl
         End Try
     End Sub
 
-    ' AntesGuardar (a handler may cancel it and give MensajesError), then SaveChanges on the context ObtieneBD returned,
+    ' Commits the grids' rows, AntesGuardar (a handler may cancel it and give MensajesError), then SaveChanges on the context ObtieneBD returned,
     ' then DespuesGuardar. Silencioso: no message boxes. Validar: field errors in ErroresValidacion stop the save.
     ' Errors added while saving are shown and dropped. True when the data were saved.
     Public Function Guardar(sender As Object, e As ItemClickEventArgs, Optional Silencioso As Boolean = False, Optional Validar As Boolean = True, Optional OpcionGuardado As Integer = 0) As Boolean
@@ -172,8 +172,9 @@ Public Class tsUserControl
         Dim Cancelar As Boolean = False
         Dim MensajesError As New Hashtable
         Try
+            ' A grid that cannot commit its row (ValidateRow refused it) stops the save.
             For Each g In Descendientes(Of tsGridControl)(Me)
-                g.View?.CommitEditing()
+                If g.View IsNot Nothing AndAlso Not g.View.CommitEditing() Then Return False
             Next
             RaiseEvent AntesGuardar(sender, e, Cancelar, MensajesError, OpcionGuardado)
             Dim mensajes = If(MensajesError, New Hashtable).Values.Cast(Of Object).Select(Function(m) m?.ToString).ToList
