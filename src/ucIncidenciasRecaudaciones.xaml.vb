@@ -120,10 +120,10 @@ Public Class ucIncidenciasRecaudaciones
                 If TextoBusqueda <> "" Then
                     Dim vParametros4() As Object = New Object(0) {}
 
-                    Dim CamposBusquedaNumero4() As String = New String() {"idConciliacion"}
-                    Dim CamposBusquedaTexto4() As String = New String() {"entidades.Nombre"}
-                    ' The Dynamic LINQ filter searches idConciliacion as a number and
-                    ' entidades.Nombre as text. The tbCamposBusqueda label lists these same
+                    Dim CamposBusquedaNumero4() As String = New String() {"recaudaciones.idConciliacion"}
+                    Dim CamposBusquedaTexto4() As String = New String() {"recaudaciones.entidades.Nombre"}
+                    ' The Dynamic LINQ filter searches the deposit's idConciliacion as a number and
+                    ' its entidades.Nombre as text. The tbCamposBusqueda label lists these same
                     ' fields, so change both together.
                     Dim textofinal4 As String = GeneraExpresionBusqueda(TextoBusqueda, CamposBusquedaNumero4, CamposBusquedaTexto4, Nothing, Nothing)
 

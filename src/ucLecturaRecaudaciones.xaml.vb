@@ -106,7 +106,7 @@ Public Class ucLecturaRecaudaciones
             entidades.ActualizaConductores(Comun.dcn.BasesDatos(2), Comun.dcn.BasesDatos(0))
             'Bajamos las recaudaciones del día
             Dim host As String = bd.enumeraciones.First(Function(x) x.Codigo = "FTP.SERVIDOR").ValorAlfabetico1
-            Dim port As String = bd.enumeraciones.First(Function(x) x.Codigo = "FTP.PUERTO").ValorNumerico1
+            Dim port As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "FTP.PUERTO").ValorNumerico1
             Dim username As String = bd.enumeraciones.First(Function(x) x.Codigo = "FTP.USUARIO").ValorAlfabetico1
             Dim password As String = bd.enumeraciones.First(Function(x) x.Codigo = "FTP.PASSWD").ValorAlfabetico1
             Dim c As New FtpClient(host, port, username, password)

@@ -35,6 +35,8 @@ Public Class ucRecaudaciones
     End Property
 
     Public Overrides Sub EstableceDataContextSecundarios(Optional ByVal Background As Boolean = False)
+        ' The liquidator filter offers every entity by name; with none chosen, all are searched.
+        cbEntidad.ItemsSource = (From ent In bd.entidades Order By ent.Nombre).ToList
         Dim acciones As New List(Of tsWPF.Accion)
 
         acciones.Add(New tsWPF.Accion With {.idAccion = 1, .Descripcion = "DESCARTAR RECAUDACIONES CON INCIDENCIAS SELECCIONADAS"})

@@ -75,9 +75,9 @@ Public Class ucincidenciasliquidaciones
                 'consulta inicial
                 If TextoBusqueda <> "" Then
                     Dim args(0) As Object
-                    Dim campos() As String = {"idConciliacion"}
-                    Dim desforainclude() As String = {"entidades.Nombre"}
-                    ' The search text is matched against idConciliacion and entidades.Nombre and
+                    Dim campos() As String = {"liquidaciones.idConciliacion"}
+                    Dim desforainclude() As String = {"liquidaciones.entidades.Nombre"}
+                    ' The search text is matched against the settlement's idConciliacion and entidades.Nombre and
                     ' used as a dynamic Where string.
                     Dim whereClause As String = tsWPF.Utilidades.Varias.GeneraExpresionBusqueda(TextoBusqueda, campos, desforainclude, Nothing, Nothing)
                     query = bd.incidenciaslecturasliquidaciones.Where(whereClause, args).AsQueryable
