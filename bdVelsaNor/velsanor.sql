@@ -191,6 +191,8 @@ CREATE TABLE dbo.liquidacionestalonarios (
   Precio float NOT NULL,
   Importe float NOT NULL)
 
+-- Collecting machines: no screen adds them; insert a row per machine. ucLecturaRecaudaciones reads those with
+-- Deshabilitada = 0, downloading <DirectorioDatos>_yyyyMMdd.emt from the FTP server for each day from FechaInicio.
 CREATE TABLE dbo.maquinasrecaudadoras (
   idMaquina int IDENTITY PRIMARY KEY,
   Deshabilitada bit NOT NULL DEFAULT 0,
@@ -332,7 +334,8 @@ INSERT gruposenumeraciones (idGrupoEnumeracion, Grupo) VALUES
 SET IDENTITY_INSERT gruposenumeraciones OFF
 
 -- Configuration. FTP.*: fill in the collecting machines' FTP server. TIPENT: ValorNumerico1 = 1 may settle/pay,
--- ValorNumerico2 = 1 company (0 ticket agent). TEMAS: theme name. TARIFAS rows (price in ValorNumerico1) are added by the user.
+-- ValorNumerico2 = 1 company (0 ticket agent). TEMAS: theme name. TARIFAS: no screen adds them; insert rows with
+-- idGrupoEnumeracion 10: ucEntidad offers them by Descripcion for a ticket book, ucliquidacion takes the price from ValorNumerico1.
 INSERT enumeraciones (idGrupoEnumeracion, Codigo, Descripcion, ValorNumerico1, ValorNumerico2, ValorAlfabetico1) VALUES
  (1, N'VAR.FECINICIO', N'Fecha de inicio de cierres y facturación (aaaammdd)', 0, 0, N'20240101'),
  (1, N'VAR.IVA', N'Porcentaje de IVA', 21, 0, NULL),
@@ -357,6 +360,10 @@ INSERT enumeraciones (idGrupoEnumeracion, Codigo, Descripcion, ValorNumerico1, V
  (8, N'GRUPLA.XHTML', N'Documentos XHTML', 0, 0, NULL),
  (9, N'TEMAS.OFFICE2016WHITE', N'Office 2016 blanco', 0, 0, N'Office2016White'),
  (9, N'TEMAS.OFFICE2016BLACK', N'Office 2016 negro', 0, 0, N'Office2016Black')
+
+-- The first invoice template, with no layout yet: ucPlantillas' edit designs it; ucFacturas and ucFactura print with it.
+INSERT plantillas (Descripcion, Codigo, idGrupo)
+SELECT N'Factura', N'FACTURA', idEnumeracion FROM enumeraciones WHERE Codigo = N'GRUPLA.FACTURA'
 
 -- Initial user supervisor / password 'supervisor' (change it at once): SHA-1 hex of 'GarsaNor.supervisor'.
 INSERT usuarios (Usuario, SHA1Passwd, Nombre, idGrupo, idGrupobd, Escala)
