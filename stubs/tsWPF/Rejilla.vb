@@ -116,9 +116,7 @@ Public Class tsGridControl
         If Not String.IsNullOrWhiteSpace(tsGridColumnas) Then campos = tsGridColumnas.Split({";"c, ","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(x) x.Trim).ToList
         Dim prefijo = If(ColumnsUnboundPrefix, "")
         For Each c In campos.Where(Function(x) Not Columns.Any(Function(y) y.FieldName = x)).ToList
-            Dim p = Propiedad(tipo, c)
-            ' Editable only where the last member of the path can be written (a TwoWay binding needs a setter).
-            Columns.Add(New GridColumn With {.FieldName = c, .AllowEditing = p?.GetSetMethod IsNot Nothing AndAlso (prefijo = "" OrElse Not c.StartsWith(prefijo)), .EditSettings = If(p IsNot Nothing AndAlso {GetType(Boolean), GetType(Boolean?)}.Contains(p.PropertyType), New CheckEditSettings, Nothing)})
+            Columns.Add(New GridColumn With {.FieldName = c, .AllowEditing = prefijo = "" OrElse Not c.StartsWith(prefijo), .EditSettings = If(TipoCampo(tipo, c) Is GetType(Boolean), New CheckEditSettings, Nothing)})
         Next
     End Sub
 
@@ -141,13 +139,11 @@ Public Class tsGridControl
         Return t.IsPrimitive OrElse t.IsEnum OrElse t Is GetType(String) OrElse t Is GetType(Decimal) OrElse t Is GetType(Date) OrElse t Is GetType(TimeSpan)
     End Function
 
-    Private Shared Function Propiedad(t As Type, ruta As String) As Reflection.PropertyInfo
-        Dim p As Reflection.PropertyInfo = Nothing
+    Private Shared Function TipoCampo(t As Type, ruta As String) As Type
         For Each parte In ruta.Split("."c)
-            p = t?.GetProperty(parte)
-            t = p?.PropertyType
+            t = t?.GetProperty(parte)?.PropertyType
         Next
-        Return p
+        Return If(t Is Nothing, Nothing, If(Nullable.GetUnderlyingType(t), t))
     End Function
 
     Friend Shared Function LeeValor(o As Object, ruta As String) As Object
