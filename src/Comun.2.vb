@@ -44,6 +44,7 @@ Partial Public Class Comun
             Using writer As New System.IO.StreamWriter(New System.IO.MemoryStream())
                 writer.Write(pdf)
                 writer.Flush()
+                writer.BaseStream.Position = 0
                 Try
                     Informe = DevExpress.XtraReports.UI.XtraReport.FromStream(writer.BaseStream, True)
                 Catch exx As Reflection.ReflectionTypeLoadException
@@ -55,6 +56,7 @@ Partial Public Class Comun
                         End If
                     Next
                     MsgBox(Mensaje)
+                    Exit Sub
                 End Try
             End Using
 
@@ -214,7 +216,9 @@ Partial Public Class Comun
                         Catch ex As Exception
                             'Por si ya no existe la sessión
                         End Try
-
+                        ' Its locks go with it, and this session takes the record.
+                        bd.bloqueos.AddObject(New bdVelsaNor.bloqueos With {.Aplicacion = Aplicacion, .idRegistroBloqueado = idRegistro, .idSesion = idSesion})
+                        bd.SaveChanges()
                     Else
                         Throw New Exception("Registro bloqueado")
                     End If

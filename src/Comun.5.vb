@@ -175,6 +175,7 @@ Partial Public Class Comun
                 ' Flush is needed so the written text reaches the MemoryStream before the report
                 ' is read from it.
                 memstream.Flush()
+                memstream.BaseStream.Position = 0
                 xr = XtraReport.FromStream(memstream.BaseStream, True)
             End Using
             'Establece la fecha en la impresión

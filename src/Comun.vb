@@ -57,7 +57,7 @@ Partial Public Class Comun
             p.Otros = True
             p.Modificar = True
             p.Impresion = True
-            p.Exportar = False
+            p.Exportar = True
         Else
             ' With no permission id, every right is denied without querying the authorisation
             ' tables. The supervisor check above runs first.
@@ -129,7 +129,7 @@ Partial Public Class Comun
             p.Otros = True
             p.Modificar = True
             p.Impresion = True
-            ' Here the supervisor also gets Exportar.
+            ' The supervisor gets every right, as in the overload by id.
             p.Exportar = True
         Else
             Dim u = bd.autorizacionesusuarios.Where(

@@ -138,7 +138,7 @@ Public Class dxwInicio
     Dim bbi As DevExpress.Xpf.Bars.BarButtonItem
 
     For Each md As menus In From m In bd.menus Where (m.idMenuPadre = mi.idMenus) Order By m.Orden Select m
-      If ObtienePermisos(bd, mi.idPermiso, idUsuario).Consultar Then
+      If Not md.idPermiso.HasValue OrElse ObtienePermisos(bd, md.idPermiso, idUsuario).Consultar Then
         If md.Accion.Trim <> "" Then
           bbi = New DevExpress.Xpf.Bars.BarButtonItem
           bbi.Content = md.Texto.Replace("&", "_")

@@ -117,7 +117,7 @@ Public Class ucConciliaciones
                 intFallos += 1
                 If intFallos > 3 Then
                     Datos = Nothing
-                    Exit Do
+                    Throw
                 Else
                     GoTo Reintento
                 End If

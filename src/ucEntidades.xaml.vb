@@ -72,8 +72,8 @@ Public Class ucEntidades
 		Dim x As IQueryable(Of entidades)
 		Dim Lista = New List(Of entidades)
 		Dim n = 0
-		' There are at most four attempts. If all fail, the empty list is returned and no error is
-		' shown.
+		' There are at most four attempts. If all fail, the error is thrown to the caller, which
+		' shows it.
 		Do
 			Try
 				If TextoBusqueda <> "" Then
@@ -91,7 +91,7 @@ Public Class ucEntidades
 				n += 1
 				If n > 3 Then
 					x = Nothing
-					Exit Do
+					Throw
 				End If
 				Continue Do
 			End Try
@@ -209,6 +209,12 @@ Public Class ucEntidades
 						RefrescaUC(False, False)
 					Catch excm As Exception
 						DXMessageBox.Show(excm.Message, "Atención", Windows.MessageBoxButton.OK)
+						' Nothing of the failed import stays pending: the records it added are dropped
+						' and the balances it set are read again, so a new import starts clean.
+						bd.DetectChanges()
+						For Each en In bd.ObjectStateManager.GetObjectStateEntries(EntityState.Added Or EntityState.Modified).Where(Function(x) TypeOf x.Entity Is entidades).ToList
+							If en.State = EntityState.Added Then bd.Detach(en.Entity) Else bd.Refresh(Objects.RefreshMode.StoreWins, en.Entity)
+						Next
 					Finally
 
 						' r is still Nothing if the failure happened before the file was opened;

@@ -62,7 +62,7 @@ Public Class ucFacturas
         Dim l As IQueryable(Of bdVelsaNor.facturas)
         Dim lr As New List(Of facturas)
         ' A failed query is retried up to three more times, four attempts in all; after that the
-        ' error is swallowed and an empty list is returned.
+        ' error is thrown to the caller, which shows it.
         Dim Reintentos As Integer = 0
 Reintento:
         Try
@@ -83,6 +83,7 @@ Reintento:
                 GoTo Reintento
             Else
                 l = Nothing
+                Throw
             End If
         End Try
         Return lr

@@ -211,9 +211,12 @@ Public Class ucFacturasPendientes
                         ventana = New ucLiquidacion(laLiquidacion.idLiquidacion)
                         AbrirAP(ventana, "")
                     Case "idconciliacion"
-                        Dim ventana As tsUserControl = Nothing
-                        ventana = New ucConciliacion(laLiquidacion.idConciliacion)
-                        AbrirAP(ventana, "")
+                        ' A settlement without a reconciliation has none to open.
+                        If laLiquidacion.idConciliacion.HasValue Then
+                            Dim ventana As tsUserControl = Nothing
+                            ventana = New ucConciliacion(laLiquidacion.idConciliacion)
+                            AbrirAP(ventana, "")
+                        End If
                     Case "entidades.nombre", "entidades.identidadorigen"
                         Dim ventana As tsUserControl = Nothing
                         ventana = New ucEntidad(laLiquidacion.idLiquidador)
@@ -294,12 +297,13 @@ Public Class ucFacturasPendientes
                         Throw New Exception("Ha seleccionado alguna factura que no es facturable")
                     End If
                     Dim minimoDiaSeleccinado = seleccionadas.OrderBy(Function(x) x.FechaContable).First.FechaContable
-                    Dim maximoDiaSeleccinado = (From x In seleccionadas Where x.Seleccionada Order By x.FechaContable).First.FechaContable
+                    Dim primerDiaFacturable = (From x In CType(gc.ItemsSource, List(Of FacturaPendiente)) Where x.Facturable Order By x.FechaContable).First.FechaContable
 
                     ' The selection is consecutive when the span in days plus one equals the
                     ' count. Days 3, 4 and 5 give 2 + 1 = 3, which is accepted. Days 3 and 5 give
-                    ' 3 against 2, which is rejected.
-                    If ((From x In seleccionadas Where x.Seleccionada Order By x.FechaContable Descending).First.FechaContable.Subtract(minimoDiaSeleccinado).TotalDays + 1 <> (From x In seleccionadas Where x.Seleccionada).Count) Or minimoDiaSeleccinado <> maximoDiaSeleccinado Then
+                    ' 3 against 2, which is rejected. It must also start at the oldest billable
+                    ' day, or that day would be left behind the new invoices and never billed.
+                    If ((From x In seleccionadas Where x.Seleccionada Order By x.FechaContable Descending).First.FechaContable.Subtract(minimoDiaSeleccinado).TotalDays + 1 <> (From x In seleccionadas Where x.Seleccionada).Count) Or minimoDiaSeleccinado <> primerDiaFacturable Then
                         Throw New Exception("Las fechas a facturar tienen que ser consecutivas todas y empezando por la más antigua")
                     End If
 

@@ -65,9 +65,8 @@ Partial Public Class ucFicherosRecaudadoras
         Dim ficherosrecaudadoras As IQueryable(Of ficherosrecaudadoras)
         Dim ficherosrecaudadorasList As New List(Of ficherosrecaudadoras)
         Dim reintentos = 0
-        ' Makes at most four attempts in a row with no delay. After the fourth failure the loop
-        ' exits and returns the still-empty list, so the caller sees the same result as a search
-        ' with no matches.
+        ' Makes at most four attempts in a row with no delay. The fourth failure is thrown to the
+        ' caller, which shows it.
         While True
 
             Try
@@ -97,7 +96,7 @@ Partial Public Class ucFicherosRecaudadoras
                 reintentos += 1
                 If reintentos > 3 Then
                     ficherosrecaudadoras = Nothing
-                    Exit While
+                    Throw
                 End If
                 Continue While
 

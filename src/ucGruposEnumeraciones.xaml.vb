@@ -48,9 +48,8 @@ Public Class ucGruposEnumeraciones
 
         Try
             Dim lENT = From g In bd.gruposenumeraciones Select g
-            ' There is no ToList, so the query stays tied to bd and runs when the grid reads
-            ' it, not inside this Try.
-            Dim lw = (From g In lENT Where g.Oculto = False)
+            ' ToList runs the query here, inside the Try, so load errors reach the message box.
+            Dim lw = (From g In lENT Where g.Oculto = False).ToList
             DataContext = lw
             gc.ItemsSource = lw
         Catch ex As Exception

@@ -113,8 +113,7 @@ Public Class ucIncidenciasRecaudaciones
 
 
         ' Up to four attempts in all: a failure raises Intentos to 1, 2 and 3 and retries, and
-        ' the fourth gives up. The list then comes back empty, because Lista is only filled on
-        ' success.
+        ' the fourth failure is thrown to the caller, which shows it.
         Do While True
             Try
                 If TextoBusqueda <> "" Then
@@ -155,7 +154,7 @@ Public Class ucIncidenciasRecaudaciones
                     Datos = Nothing
 
 
-                    Exit Do
+                    Throw
                 Else
                     Continue Do
                 End If

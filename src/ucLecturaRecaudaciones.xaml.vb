@@ -391,8 +391,8 @@ Public Class ucLecturaRecaudaciones
                                 End If
 
                                 ' A jump forward or backward is reported, and the expected value
-                                ' is reset to the sequence read. Only an exact match advances it:
-                                ' expected 10 and read 10 gives 11.
+                                ' goes on from the sequence read: expected 10 and read 10, 15 or 7
+                                ' gives 11, 16 or 8.
                                 If SecuenciaEsperada < r.Secuencia And SecuenciaEsperada > 0 Then
                                     Dim nin As New incidenciaslecturasrecaudaciones
                                     nin.Fecha = Ahora
@@ -402,7 +402,7 @@ Public Class ucLecturaRecaudaciones
                                     nin.NumeroLineaError = NumeroLinea
                                     nin.Linea = linea
                                     Incidencias.Add(nin)
-                                    SecuenciaEsperada = r.Secuencia
+                                    SecuenciaEsperada = r.Secuencia + 1
                                 ElseIf SecuenciaEsperada > r.Secuencia Then
                                     Dim nin As New incidenciaslecturasrecaudaciones
                                     nin.Fecha = Ahora
@@ -412,7 +412,7 @@ Public Class ucLecturaRecaudaciones
                                     nin.Linea = linea
                                     nin.recaudaciones = r1
                                     Incidencias.Add(nin)
-                                    SecuenciaEsperada = r.Secuencia
+                                    SecuenciaEsperada = r.Secuencia + 1
                                 Else
                                     If SecuenciaEsperada = 0 Then
                                         SecuenciaEsperada = r.Secuencia + 1

@@ -91,8 +91,7 @@ Public Class ucLiquidaciones
         Dim FailCount As Integer = 0
         Dim liqs As IQueryable(Of bdVelsaNor.liquidaciones)
 
-        ' Up to four attempts are made; after the fourth failure the loop gives up and returns an
-        ' empty list, so the caller sees no error, only no rows.
+        ' Up to four attempts are made; the fourth failure is thrown to the caller, which shows it.
         While True
             Try
                 If TextoBusqueda <> "" Then
@@ -120,7 +119,7 @@ Public Class ucLiquidaciones
                 FailCount += 1
                 If FailCount > 3 Then
                     liqs = Nothing
-                    Exit While
+                    Throw
                 End If
                 Continue While
             End Try
@@ -169,15 +168,20 @@ Public Class ucLiquidaciones
                     Comun.AbrirAP(nuAp, "")
 
                 Case "idconciliacion"
-                    Dim idConciliacion As Integer = CType(gc.CurrentItem, liquidaciones).idConciliacion.Value
-                    Dim nuAp As New ucConciliacion(idConciliacion)
-                    Comun.AbrirAP(nuAp, "")
+                    ' A settlement not yet reconciled has nothing to open.
+                    If CType(gc.CurrentItem, liquidaciones).idConciliacion.HasValue Then
+                        Dim idConciliacion As Integer = CType(gc.CurrentItem, liquidaciones).idConciliacion.Value
+                        Dim nuAp As New ucConciliacion(idConciliacion)
+                        Comun.AbrirAP(nuAp, "")
+                    End If
 
                 Case "entidades.nombre", "entidades.identidadorigen"
 
-                    Dim idEntidad As Integer = CType(gc.CurrentItem, liquidaciones).idLiquidador.Value
-                    Dim nuAp As New ucEntidad(idEntidad)
-                    Comun.AbrirAP(nuAp, "")
+                    If CType(gc.CurrentItem, liquidaciones).idLiquidador.HasValue Then
+                        Dim idEntidad As Integer = CType(gc.CurrentItem, liquidaciones).idLiquidador.Value
+                        Dim nuAp As New ucEntidad(idEntidad)
+                        Comun.AbrirAP(nuAp, "")
+                    End If
 
             End Select
 

@@ -58,12 +58,12 @@ Public Class ucPlantillas
     End Sub
     Private Sub EditarPlantilla(pl As plantillas)
         Try
-            ' A template that already has an id is reloaded from a new context, so the editor and
-            ' the later save work on an entity tracked by bd; a new template (id 0) is used as it
-            ' is.
+            ' A template that already has an id is read again from the database into bd, which
+            ' also tracks the grid's rows, so the editor gets the stored file (GuardarWPF saves it
+            ' through its own context); a new template (id 0) is used as it is.
             If pl.idPlantilla > 0 Then
-                bd = Utilidades.NuevaConexion(Comun.dcn.BasesDatos(0))
-                pl = bd.plantillas.First(Function(X) X.idPlantilla = pl.idPlantilla)
+                bd.Refresh(Objects.RefreshMode.StoreWins, pl)
+                If pl.idFichero.HasValue Then bd.Refresh(Objects.RefreshMode.StoreWins, pl.ficheros)
             End If
             PlantillaActual = pl
             ' The group code chooses the editor: DOCX and ODT open in the rich text editor, every
@@ -95,6 +95,7 @@ Public Class ucPlantillas
                             Using sw As New StreamWriter(New MemoryStream)
                                 sw.Write(xml)
                                 sw.Flush()
+                                sw.BaseStream.Position = 0
                                 xr.LoadLayout(sw.BaseStream)
                             End Using
                         Else
@@ -215,7 +216,7 @@ Public Class ucPlantillas
                 Case Else
                     ntyp = ".repx"
             End Select
-            pln.ficheros.Fichero = plr.ficheros.Fichero
+            pln.ficheros.Fichero = plr.ficheros?.Fichero
             pln.ficheros.FechaCreacion = Now
             pln.ficheros.Descripcion = pln.Descripcion
             pln.ficheros.NombreFichero = pln.idPlantilla.ToString & ntyp
@@ -281,8 +282,9 @@ Public Class ucPlantillas
             If Not e.IsValid Then
                 e.SetError("Nombre de Plantilla  o Codigo ya utilizado")
                 DXMessageBox.Show("Nombre de Plantilla  o Codigo ya utilizado", "Error")
+            Else
+                bd.SaveChanges()
             End If
-            bd.SaveChanges()
         Catch ex As Exception
             e.SetError(ex.Message)
             e.IsValid = False

@@ -260,7 +260,7 @@ Partial Public Class ucRecaudacion
             System.Diagnostics.Process.Start(diralt)
 
         Catch ex As Exception
-
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
 

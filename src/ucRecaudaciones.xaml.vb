@@ -87,8 +87,8 @@ Public Class ucRecaudaciones
 
         Dim ns As Integer = 0
 
-        ' There are up to four attempts. Counts 1 to 3 retry, and the fourth failure leaves the
-        ' loop with an empty list.
+        ' There are up to four attempts. Counts 1 to 3 retry, and the fourth failure is thrown
+        ' to the caller, which shows it.
         While True
             Try
                 ' The free text becomes a Dynamic LINQ expression over the numeric fields and the
@@ -137,7 +137,7 @@ Public Class ucRecaudaciones
                 ns = ns + 1
                 If ns > 3 Then
                     qRecaudaciones = Nothing
-                    Exit While
+                    Throw
                 End If
                 Continue While
 
@@ -182,14 +182,19 @@ Public Class ucRecaudaciones
                     Comun.AbrirAP(ucRec, "")
 
                 Case "idconciliacion"
-                    Dim idConciliacion As Integer = CType(gc.CurrentItem, V_Recaudaciones).Recaudacion.idConciliacion.Value
-                    Dim ucCon As New ucConciliacion(idConciliacion)
-                    Comun.AbrirAP(ucCon, "")
+                    ' A deposit not yet reconciled, or without a settler, has nothing to open.
+                    If CType(gc.CurrentItem, V_Recaudaciones).Recaudacion.idConciliacion.HasValue Then
+                        Dim idConciliacion As Integer = CType(gc.CurrentItem, V_Recaudaciones).Recaudacion.idConciliacion.Value
+                        Dim ucCon As New ucConciliacion(idConciliacion)
+                        Comun.AbrirAP(ucCon, "")
+                    End If
 
                 Case "nombreentidad", "numeroconductor"
-                    Dim idLiquidador As Integer = CType(gc.CurrentItem, V_Recaudaciones).Recaudacion.idLiquidador.Value
-                    Dim ucEnt As New ucEntidad(idLiquidador)
-                    Comun.AbrirAP(ucEnt, "")
+                    If CType(gc.CurrentItem, V_Recaudaciones).Recaudacion.idLiquidador.HasValue Then
+                        Dim idLiquidador As Integer = CType(gc.CurrentItem, V_Recaudaciones).Recaudacion.idLiquidador.Value
+                        Dim ucEnt As New ucEntidad(idLiquidador)
+                        Comun.AbrirAP(ucEnt, "")
+                    End If
 
             End Select
         End If

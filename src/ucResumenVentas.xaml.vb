@@ -50,8 +50,8 @@ Public Class ucResumenVentas
         Dim Re As IQueryable(Of v_depincretmat)
         Dim Reintento As Integer = 0
         ' A failed query is rebuilt from scratch and retried. There are up to four attempts in
-        ' all. After the fourth failure, Reintento is 4 and the empty ResData is returned, so the
-        ' grid shows no rows instead of an error.
+        ' all. After the fourth failure, Reintento is 4 and the error is thrown to the caller,
+        ' which shows it.
         stoploop:
         Try
             Re = bd.v_depincretmat.AsQueryable
@@ -68,6 +68,7 @@ Public Class ucResumenVentas
             Reintento += 1
             If Reintento > 3 Then
                 Re = Nothing
+                Throw
             Else
                 GoTo stoploop
             End If
@@ -92,6 +93,7 @@ Public Class ucResumenVentas
             Reintento += 1
             If Reintento > 3 Then
                 Re = Nothing
+                Throw
             Else
                 GoTo stoploop
             End If
@@ -116,6 +118,7 @@ Public Class ucResumenVentas
             Reintento += 1
             If Reintento > 3 Then
                 Re = Nothing
+                Throw
             Else
                 GoTo stoploop
             End If
@@ -154,30 +157,35 @@ Public Class ucResumenVentas
                 ' The driver is taken from the grid's current row, not from the cell that raised
                 ' the event.
                 Dim NConductor As Integer = CType(gcDepIncEnRet.CurrentItem, v_depincretmat).NConductor
-                ' First throws if no entity has this idEntidadOrigen. The message then goes
-                ' nowhere, because this handler has no Try.
-                Dim xx = (From x In bd.entidades Where x.idEntidadOrigen = NConductor).First
+                ' A driver number that no entity has opens nothing.
+                Dim xx = (From x In bd.entidades Where x.idEntidadOrigen = NConductor).FirstOrDefault
 
-                Dim ucEntidad As New ucEntidad(xx.idEntidad)
-                Comun.AbrirAP(ucEntidad, "")
+                If xx IsNot Nothing Then
+                    Dim ucEntidad As New ucEntidad(xx.idEntidad)
+                    Comun.AbrirAP(ucEntidad, "")
+                End If
 
 
             Case "tvVentasSinDepositos"
 
                 Dim NConductor As Integer = CType(gcVentasSinDepositos.CurrentItem, v_ventassindeposito).NConductor
-                Dim xx = (From x In bd.entidades Where x.idEntidadOrigen = NConductor).First
+                Dim xx = (From x In bd.entidades Where x.idEntidadOrigen = NConductor).FirstOrDefault
 
-                Dim ucEntidad As New ucEntidad(xx.idEntidad)
-                Comun.AbrirAP(ucEntidad, "")
+                If xx IsNot Nothing Then
+                    Dim ucEntidad As New ucEntidad(xx.idEntidad)
+                    Comun.AbrirAP(ucEntidad, "")
+                End If
 
 
             ' This branch serves tvDepPosRetMaq and any view with another name.
             Case Else
                 Dim NConductor As Integer = CType(gcDepPosRetMaq.CurrentItem, v_depposretmaq).NConductor
-                Dim xx = (From x In bd.entidades Where x.idEntidadOrigen = NConductor).First
+                Dim xx = (From x In bd.entidades Where x.idEntidadOrigen = NConductor).FirstOrDefault
 
-                Dim ucEntidad As New ucEntidad(xx.idEntidad)
-                Comun.AbrirAP(ucEntidad, "")
+                If xx IsNot Nothing Then
+                    Dim ucEntidad As New ucEntidad(xx.idEntidad)
+                    Comun.AbrirAP(ucEntidad, "")
+                End If
 
         End Select
     End Sub

@@ -114,7 +114,7 @@ Public Class ucRetiradaEfectivo
 			tsl5.Utilidades.ByteArrayAFichero(fichero.Fichero, fic, True)
 			Process.Start(fic)
 		Catch ex As Exception
-
+			DXMessageBox.Show(ex.Message, "Error")
 		End Try
 	End Sub
 

@@ -141,12 +141,11 @@ Public Class ucRetiradasEfectivo
 
             Catch ex As Exception
                 Intentos += 1
-                ' The first try plus three retries makes four attempts. After the fourth failure
-                ' the error is swallowed and the empty list is returned, so the caller cannot tell
-                ' a failure from no matches.
+                ' The first try plus three retries makes four attempts. The fourth failure is
+                ' thrown to the caller, which shows it.
                 If Intentos > 3 Then
                     consulta = Nothing
-                    Exit While
+                    Throw
                 End If
             End Try
         End While
@@ -216,11 +215,13 @@ Public Class ucRetiradasEfectivo
 
                 Case "nombreentidad", "numeroconductor"
 
-                    ' Value throws when the withdrawal has no idLiquidador.
-                    Dim idEntidad As Integer = DirectCast(gc.CurrentItem, V_Recaudaciones).Recaudacion.idLiquidador.Value
-                    Dim ap As New GestionVelsaNor.ucEntidad(idEntidad)
+                    ' A withdrawal with no idLiquidador has no entity to open.
+                    If DirectCast(gc.CurrentItem, V_Recaudaciones).Recaudacion.idLiquidador.HasValue Then
+                        Dim idEntidad As Integer = DirectCast(gc.CurrentItem, V_Recaudaciones).Recaudacion.idLiquidador.Value
+                        Dim ap As New GestionVelsaNor.ucEntidad(idEntidad)
 
-                    AbrirAP(ap, "")
+                        AbrirAP(ap, "")
+                    End If
 
             End Select
 

@@ -88,12 +88,12 @@ Reintento:
 
             x = bdVelsaNor.V_RetiradasEfectivoDiaria.Crear(Retirada)
         Catch ex As Exception
-            ' Up to four attempts in all; after the fourth failure the error is dropped and an
-            ' empty list is returned, so the caller shows no message.
+            ' Up to four attempts in all; the fourth failure is thrown to the caller, which shows
+            ' it.
             Reintentos = Reintentos + 1
             If Reintentos > 3 Then
                 Retirada = Nothing
-                Return x
+                Throw
             End If
             GoTo Reintento
         End Try

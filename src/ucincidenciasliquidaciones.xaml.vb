@@ -114,10 +114,10 @@ Public Class ucincidenciasliquidaciones
             Catch e As Exception
                 a = a + 1
                 ' Only reached from the Catch, so the first three failures retry at once with no
-                ' pause.
+                ' pause; the fourth is thrown to the caller, which shows it.
                 If a > 3 Then
                     query = Nothing
-                    Exit Do
+                    Throw
                 End If
             End Try
         Loop While True

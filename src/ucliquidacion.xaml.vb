@@ -425,7 +425,8 @@ Public Class ucLiquidacion
     End Sub
     Public Sub CalculaImporte(ByVal lt As liquidacionestalonarios)
         ' The price is taken from the tariff of the chosen book, looked up by the row's
-        ' idTalonario. A row with no book makes First throw.
+        ' idTalonario. A row with no book yet is priced when its book is chosen.
+        If Not bd.talonarios.Any(Function(x) x.idTalonario = lt.idTalonario) Then Return
         Dim id As Integer = bd.talonarios.First(Function(x) x.idTalonario = lt.idTalonario).idTarifa
         lt.Precio = bd.enumeraciones.First(Function(x) x.idEnumeracion = id).ValorNumerico1
         ' Example: 50 tickets at 1.40 gives 70.00. Math.Round defaults to midpoint-to-even.
@@ -439,10 +440,10 @@ Public Class ucLiquidacion
         If lt.NumeroBilletes < 1 Then
             mensaje = "Nº de billetes incorrecto"
         End If
-        Dim tac = bd.talonarios.First(Function(x) x.idTalonario = lt.idTalonario)
+        Dim tac = bd.talonarios.FirstOrDefault(Function(x) x.idTalonario = lt.idTalonario)
         ' The row's range must lie inside the book's own range. For example, with a book of 1 to
-        ' 100, a row of 90 to 110 is rejected.
-        If tac.NumeroInicial > lt.NumeroInicial Or tac.NumeroFinal < lt.NumeroFinal Then
+        ' 100, a row of 90 to 110 is rejected; so is a row with no book.
+        If tac Is Nothing OrElse (tac.NumeroInicial > lt.NumeroInicial Or tac.NumeroFinal < lt.NumeroFinal) Then
             If mensaje = "" Then
                 mensaje = "Numeración de billete inicial/final incorrecto"
             Else

@@ -27,10 +27,9 @@ Namespace DevExpress.XtraReports.UI
             Return r
         End Function
 
-        ' Reads the whole stream (callers hand it over unrewound). An XML layout gives its parameters:
+        ' Reads the stream from its current position. An XML layout gives its parameters:
         ' the elements with a Name attribute inside a "Parameters" element.
         Public Sub LoadLayout(stream As Stream)
-            If stream.CanSeek Then stream.Position = 0
             Using m As New MemoryStream
                 stream.CopyTo(m)
                 disposicion = m.ToArray
