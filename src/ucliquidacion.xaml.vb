@@ -426,8 +426,9 @@ Public Class ucLiquidacion
     Public Sub CalculaImporte(ByVal lt As liquidacionestalonarios)
         ' The price is taken from the tariff of the chosen book, looked up by the row's
         ' idTalonario. A row with no book yet is priced when its book is chosen.
-        If Not bd.talonarios.Any(Function(x) x.idTalonario = lt.idTalonario) Then Return
-        Dim id As Integer = bd.talonarios.First(Function(x) x.idTalonario = lt.idTalonario).idTarifa
+        Dim tal = bd.talonarios.FirstOrDefault(Function(x) x.idTalonario = lt.idTalonario)
+        If tal Is Nothing Then Return
+        Dim id As Integer = tal.idTarifa
         lt.Precio = bd.enumeraciones.First(Function(x) x.idEnumeracion = id).ValorNumerico1
         ' Example: 50 tickets at 1.40 gives 70.00. Math.Round defaults to midpoint-to-even.
         lt.Importe = Math.Round(lt.NumeroBilletes * lt.Precio, 2)
