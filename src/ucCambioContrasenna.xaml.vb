@@ -46,7 +46,7 @@ Public Class ucCambioContrasenna
     End Sub
 
 
-    Private Sub ucCambioContrasenna_AntesGuardar(sender As Object, e As ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As System.Collections.Hashtable, EliminacionManual As Integer) Handles Me.AntesGuardar
+    Private Sub ucCambioContrasenna_AntesGuardar(sender As Object, e As ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As System.Collections.Hashtable, OpcionGuardado As Integer) Handles Me.AntesGuardar
         Dim r As usuarios = DataContext
         Dim actual As String = TryCast(pbeContraseñaActual.EditValue, String)
         Dim passwd As String = TryCast(pbeContraseña.EditValue, String)

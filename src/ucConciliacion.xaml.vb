@@ -211,7 +211,7 @@ Public Class ucConciliacion
         Conc.FechaConformidad = FechaConformidad
     End Sub
 
-    Private Sub ucpersona_ValidarControl(sender As Object, e As ValidationEventArgs, ByRef ev As ErrorValidacion, ByRef ValorOriginalCambiado As Object) Handles Me.ValidarControl
+    Private Sub ucConciliacion_ValidarControl(sender As Object, e As ValidationEventArgs, ByRef ev As ErrorValidacion, ByRef ValorOriginalCambiado As Object) Handles Me.ValidarControl
 
     End Sub
 

@@ -128,7 +128,7 @@ Reintento:
     End Function
 
 
-    Private Sub cbPendientes_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
+    Private Sub cbSoloPendientes_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
         ' Unchecking fills only empty dates, with the month up to today on the server clock. A
         ' server date D gives D minus one month to D.
         If Not cbSoloPendientes.IsChecked Then

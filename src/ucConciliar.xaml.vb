@@ -74,19 +74,19 @@ Public Class ucConciliar
         Return Perm
     End Function
 
-    Private Sub ucLiquidaciones_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
+    Private Sub ucConciliar_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
         If Defecto Then
             'Estamos ejecutando una acción por defecto , en este caso se ejecutara la primera del grupo , que es editar el elemento actual
-            Dim idLiquidacion As Integer = DirectCast(gc.CurrentItem, bdVelsaNor.conciliaciones).idConciliacion
-            Dim ucf As New ucConciliacion(idLiquidacion)
+            Dim idConciliacion As Integer = DirectCast(gc.CurrentItem, bdVelsaNor.conciliaciones).idConciliacion
+            Dim ucf As New ucConciliacion(idConciliacion)
             Comun.AbrirAP(ucf, "")
         Else
             ' The field name is lowercased, so the cases below must stay lowercase; clicks on any
             ' other column do nothing.
             Select Case Celda.Column.FieldName.ToLower
                 Case "idconciliacion"
-                    Dim idLiquidacion As Integer = DirectCast(gc.CurrentItem, bdVelsaNor.conciliaciones).idConciliacion
-                    Dim ucf As New ucConciliacion(idLiquidacion)
+                    Dim idConciliacion As Integer = DirectCast(gc.CurrentItem, bdVelsaNor.conciliaciones).idConciliacion
+                    Dim ucf As New ucConciliacion(idConciliacion)
                     Comun.AbrirAP(ucf, "")
 
                 Case "entidades.nombre"

@@ -166,7 +166,7 @@ Public Class ucEntidad
 
     End Sub
 
-    Private Sub ucpersona_ValidarControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs, ByRef ev As ErrorValidacion, ByRef ValorOriginalCambiado As Object) Handles MyBase.ValidarControl
+    Private Sub ucEntidad_ValidarControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs, ByRef ev As ErrorValidacion, ByRef ValorOriginalCambiado As Object) Handles MyBase.ValidarControl
         Dim ps As PropiedadesTS = sender.parent.propiedadests
         If ps IsNot Nothing Then
             Dim persona As bdVelsaNor.entidades = DataContext

@@ -117,7 +117,7 @@ Public Class ucEntidades
 		Return p
 	End Function
 
-	Private Sub ucentidades_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
+	Private Sub ucEntidades_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
 		If Defecto Then
 			Dim id As Integer
 			id = CType(gc.CurrentItem, entidades).idEntidad
@@ -139,7 +139,7 @@ Public Class ucEntidades
 		ObtieneEntidadesAsync(bd, False)
 	End Sub
 
-	Private Sub ApLineas_EjecutarAccion(sender As Object, e As ItemClickEventArgs, idAccion As Integer) Handles Me.EjecutarAccion
+	Private Sub ucEntidades_EjecutarAccion(sender As Object, e As ItemClickEventArgs, idAccion As Integer) Handles Me.EjecutarAccion
 		Select Case idAccion
 			Case 1
 				Dim dlg As New Microsoft.Win32.OpenFileDialog

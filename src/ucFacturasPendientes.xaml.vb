@@ -201,7 +201,7 @@ Public Class ucFacturasPendientes
 #End Region
 
 #Region "Eventos ContenedorAplicacion"
-    Private Sub ucLiquidaciones_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
+    Private Sub ucFacturasPendientes_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
         Select Case Celda.View.DataControl.Name.ToLower
             Case "gcliquidaciones"
                 Dim laLiquidacion = CType(gcLiquidaciones.CurrentItem, liquidaciones)

@@ -161,7 +161,7 @@ Partial Public Class ucFicherosRecaudadoras
         Return permisos
     End Function
 
-    Private Sub ucficherosrecaudadoras_Enlazar(ByVal Celda As DevExpress.Xpf.Grid.EditGridCellData, ByVal Defecto As Boolean) Handles Me.Enlazar
+    Private Sub ucFicherosRecaudadoras_Enlazar(ByVal Celda As DevExpress.Xpf.Grid.EditGridCellData, ByVal Defecto As Boolean) Handles Me.Enlazar
 
         Dim ficherosrecaudadora As ficherosrecaudadoras
         ficherosrecaudadora = gc.CurrentItem
@@ -184,7 +184,7 @@ Partial Public Class ucFicherosRecaudadoras
         ObtieneficherosrecaudadorasAsync(bd, False)
     End Sub
 
-    Private Sub ucficherosrecaudadoras_ImprimirPlantilla(sender As Object, e As ItemClickEventArgs, idPlantilla As Integer) Handles Me.ImprimirPlantilla
+    Private Sub ucFicherosRecaudadoras_ImprimirPlantilla(sender As Object, e As ItemClickEventArgs, idPlantilla As Integer) Handles Me.ImprimirPlantilla
 
         ' A value of 0 or less means no template was chosen.
         If idPlantilla > 0 Then

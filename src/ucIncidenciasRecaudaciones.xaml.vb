@@ -186,7 +186,7 @@ Public Class ucIncidenciasRecaudaciones
     End Sub
 
 
-    Private Sub ucincidenciaslecturasrecaudaciones_EjecutarAccion(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, idAccion As Integer) Handles Me.EjecutarAccion
+    Private Sub ucIncidenciasRecaudaciones_EjecutarAccion(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, idAccion As Integer) Handles Me.EjecutarAccion
         Dim Ahora As Date
         Dim l As List(Of bdVelsaNor.incidenciaslecturasrecaudaciones)
         Try
@@ -239,7 +239,7 @@ Public Class ucIncidenciasRecaudaciones
         End Try
     End Sub
 
-    Private Sub cbPendientes_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
+    Private Sub cbSoloPendientes_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
         ' When "pending only" is switched off, any empty date is filled so the range runs from
         ' one month before the server's current date up to that date. Dates the user already
         ' typed are kept.

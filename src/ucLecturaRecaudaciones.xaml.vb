@@ -556,7 +556,7 @@ Public Class ucLecturaRecaudaciones
         p.Modificar = False
         Return p
     End Function
-    Private Sub ucLiquidaciones_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
+    Private Sub ucLecturaRecaudaciones_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
         Select Case Celda.Column.FieldName.ToLower
             Case ("idRecaudacion").ToLower
                 Dim idRecaudacion As Integer?

@@ -189,7 +189,7 @@ Public Class ucLiquidaciones
 
     End Sub
 
-    Private Sub cbPendientes_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
+    Private Sub cbSoloPendientes_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
 
         If Not cbSoloPendientes.IsChecked Then
 

@@ -132,7 +132,7 @@ Partial Public Class ucRecaudacion
         End Try
     End Sub
 
-    Private Sub ucRecaudacion_AntesGuardar(sender As Object, e As ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As Hashtable, EliminacionManual As Integer) Handles Me.AntesGuardar
+    Private Sub ucRecaudacion_AntesGuardar(sender As Object, e As ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As Hashtable, OpcionGuardado As Integer) Handles Me.AntesGuardar
         Dim errores As New Hashtable
         Try
             Dim mbd As New db

@@ -63,7 +63,7 @@ Public Class ucRecaudaciones
         Return tsWPF.EstadosAplicacion.Consulta
     End Function
 
-    Private Sub cbPendientes_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
+    Private Sub cbSoloPendientes_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
         ' When "only pending" is unchecked, empty date bounds are filled so the list is not
         ' unbounded: one month back through today, taken from the database server's clock.
         If Not cbSoloPendientes.IsChecked Then

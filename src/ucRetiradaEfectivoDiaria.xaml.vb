@@ -107,7 +107,7 @@ Public Class ucRetiradaEfectivoDiaria : Inherits tsWPF.tsUserControl
 
     End Function
 
-    Private Sub ucRecaudacion_ValidarControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs, ByRef ev As tsWPF.ErrorValidacion, ByRef ValorOriginalCambiado As Object) Handles Me.ValidarControl
+    Private Sub ucRetiradaEfectivoDiaria_ValidarControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs, ByRef ev As tsWPF.ErrorValidacion, ByRef ValorOriginalCambiado As Object) Handles Me.ValidarControl
 
         Dim p As tsWPF.PropiedadesTS = sender.parent.propiedadests
 
@@ -180,7 +180,7 @@ Public Class ucRetiradaEfectivoDiaria : Inherits tsWPF.tsUserControl
 #Region "Enlazar y Desenlazar Controles"
 
 
-    Private Sub ucRetiradaEfectivo_Enlazar(Celda As DevExpress.Xpf.Grid.EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
+    Private Sub ucRetiradaEfectivoDiaria_Enlazar(Celda As DevExpress.Xpf.Grid.EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
 
         ' Removing the prefix lets columns reached through Recaudacion match the same cases.
         Select Case Celda.Column.FieldName.ToLower.Replace("recaudacion.", "")

@@ -154,7 +154,7 @@ Public Class ucRetiradasEfectivo
 
     End Function
 
-    Private Sub cbPendientes_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
+    Private Sub cbSoloPendientes_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
         If Not cbSoloPendientes.IsChecked Then
             ' Server time is used, so the default range of one month back to today follows the
             ' database clock. AddMonths clamps the day, so a 31st moves to the last day of a
@@ -190,7 +190,7 @@ Public Class ucRetiradasEfectivo
 #Region "Operaciones CRUD"
 
     'Este Sub abre el registro enlazado a la celda seleccionada.
-    Private Sub ucRecaudaciones_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
+    Private Sub ucRetiradasEfectivo_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
 
         If Defecto Then
             'Cuando el enlace se reailiza con un doble click se ejecuta este trozo de codigo
@@ -233,7 +233,7 @@ Public Class ucRetiradasEfectivo
 
 #Region "Eventos de la Region Acciones"
 
-    Private Sub ucRecaudaciones_EjecutarAccion(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, idAccion As Integer) Handles Me.EjecutarAccion
+    Private Sub ucRetiradasEfectivo_EjecutarAccion(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, idAccion As Integer) Handles Me.EjecutarAccion
 
         Select Case idAccion
             Case 1

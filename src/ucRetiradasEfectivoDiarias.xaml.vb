@@ -36,20 +36,20 @@ Public Class ucRetiradasEfectivoDiarias
         docpanel.Caption = "Retiradas de Efectivo Diarias"
     End Sub
 
-    Private Sub ucRecaudaciones_Enlazar(Celda As DevExpress.Xpf.Grid.EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
+    Private Sub ucRetiradasEfectivoDiarias_Enlazar(Celda As DevExpress.Xpf.Grid.EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
         If Defecto Then 'Si es el Proceso por Defecto con Doble Click
             'Recaudacion
             Dim idRecaudacion = CType(gc.CurrentItem, bdVelsaNor.V_Recaudaciones).Recaudacion.idRecaudacion
-            Dim apPagosRecibos As New ucRetiradaEfectivo(idRecaudacion)
-            AbrirAP(apPagosRecibos, "")
+            Dim uc As New ucRetiradaEfectivo(idRecaudacion)
+            AbrirAP(uc, "")
         Else
             ' The prefix is stripped so that both "Recaudacion.Fecha" and "Fecha" open the whole
             ' day.
             Select Case Celda.Column.FieldName.ToLower.Replace("recaudacion.", "")
                 Case "fecha"
                     Dim fecha = CType(gc.CurrentItem, bdVelsaNor.V_RetiradasEfectivoDiaria).Fecha
-                    Dim apPagosRecibos As New ucRetiradaEfectivoDiaria(fecha)
-                    AbrirAP(apPagosRecibos, "")
+                    Dim uc As New ucRetiradaEfectivoDiaria(fecha)
+                    AbrirAP(uc, "")
             End Select
         End If
     End Sub

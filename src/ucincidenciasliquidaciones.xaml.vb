@@ -179,7 +179,7 @@ Public Class ucincidenciasliquidaciones
         ObtieneincidenciaslecturasliquidacionesAsync(bd, False)
     End Sub
 
-    Private Sub cbPendientes_EditValueChanged(sender As Object, e As EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
+    Private Sub cbSoloPendientes_EditValueChanged(sender As Object, e As EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
         ' Unticking only fills empty date fields, giving a range from one month before the server
         ' date to the server date, both at midnight.
         If Not cbSoloPendientes.IsChecked Then
@@ -193,7 +193,7 @@ Public Class ucincidenciasliquidaciones
     End Sub
 
 
-    Private Sub ucincidenciaslecturasliquidaciones_EjecutarAccion(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, idAccion As Integer) Handles Me.EjecutarAccion
+    Private Sub ucincidenciasliquidaciones_EjecutarAccion(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, idAccion As Integer) Handles Me.EjecutarAccion
         Select Case idAccion
 
             Case 1

@@ -247,7 +247,7 @@ Public Class ucLiquidacion
 
     End Sub
     'Antes de guardar el UC actualiza en memoria algunos valores
-    Private Sub ucpersona_ValidarControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs, ByRef ev As tsWPF.ErrorValidacion, ByRef ValorOriginalCambiado As Object) Handles Me.ValidarControl
+    Private Sub ucLiquidacion_ValidarControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs, ByRef ev As tsWPF.ErrorValidacion, ByRef ValorOriginalCambiado As Object) Handles Me.ValidarControl
         Dim ps = CType(sender.parent.propiedadests, PropiedadesTS)
         If ps IsNot Nothing Then
             Dim l = CType(DataContext, liquidaciones)
@@ -314,7 +314,7 @@ Public Class ucLiquidacion
         Comun.AbrirAP(New ucEntidad(ident), "")
     End Sub
 
-    Private Sub apCL_DespuesGuardar(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, Cancelar As Boolean) Handles Me.DespuesGuardar
+    Private Sub apCL_DespuesGuardar(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, OpcionGuardado As Integer) Handles Me.DespuesGuardar
         Dim p As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
         Dim pd As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
         Dim ahora As Date = Utilidades.AhoraSqlServer(Nothing).Date
