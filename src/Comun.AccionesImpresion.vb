@@ -83,12 +83,12 @@ Partial Public Class Comun
             Next
             bd.SaveChanges()
             ' Their reconciliations lose their conformity and are processed again with the new states, as ucLiquidacion does.
-            Dim p As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
-            Dim pd As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
+            Dim MinimoAdmitible As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
+            Dim PorcentajeDiferencia As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
             Dim ahora As Date = bdVelsaNor.Utilidades.AhoraSqlServer(bd).Date
             For Each c In ll.Where(Function(x) x.idConciliacion IsNot Nothing).Select(Function(x) x.conciliaciones).Distinct.ToList
                 c.FechaConformidad = Nothing
-                ProcesaConciliacion(c, p, pd, ahora)
+                ProcesaConciliacion(c, MinimoAdmitible, PorcentajeDiferencia, ahora)
             Next
             bd.SaveChanges()
             Return True
@@ -170,13 +170,13 @@ Partial Public Class Comun
             Dim plantilla = (From x In ss Where x.idPlantilla = idPlantilla).First
             Dim Cadena As String = System.Text.Encoding.UTF8.GetString(plantilla.ficheros.Fichero)
 
-            Using memstream As New IO.StreamWriter(New IO.MemoryStream())
-                memstream.Write(Cadena)
+            Using writer As New IO.StreamWriter(New IO.MemoryStream())
+                writer.Write(Cadena)
                 ' Flush is needed so the written text reaches the MemoryStream before the report
                 ' is read from it.
-                memstream.Flush()
-                memstream.BaseStream.Position = 0
-                xr = XtraReport.FromStream(memstream.BaseStream, True)
+                writer.Flush()
+                writer.BaseStream.Position = 0
+                xr = XtraReport.FromStream(writer.BaseStream, True)
             End Using
             'Establece la fecha en la impresión
             Try
@@ -216,7 +216,7 @@ Partial Public Class Comun
                 NumeroCopias = Copias
                 ' The copy count is applied when printing starts, read from the shared
                 ' NumeroCopias set just above.
-                AddHandler xr.PrintingSystem.StartPrint, AddressOf xr_StartPring
+                AddHandler xr.PrintingSystem.StartPrint, AddressOf xr_StartPrint
                 xr.Print()
             End If
         Else
@@ -224,7 +224,7 @@ Partial Public Class Comun
             xr.PrintDialog()
         End If
     End Sub
-    Private Shared Sub xr_StartPring(sender As Object, e As PrintDocumentEventArgs)
+    Private Shared Sub xr_StartPrint(sender As Object, e As PrintDocumentEventArgs)
         e.PrintDocument.PrinterSettings.Copies = NumeroCopias
     End Sub
 

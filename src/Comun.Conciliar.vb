@@ -36,8 +36,8 @@ Partial Public Class Comun
             Dim tr = bd.Connection.BeginTransaction
             ' Existing records from that date on, plus any not yet confirmed, are loaded so items
             ' join them instead of creating a second record for the same date.
-            Dim Conciliacioness = bd.conciliaciones.Where(Function(x) x.FechaContable >= FechaConciliacionFin Or x.FechaConformidad = Nothing).OrderBy(Function(x) x.FechaContable).Include("entidades").ToList
-            If (liquidaciones.Count > 0) Or (recaudaciones.Count > 0) Or (Conciliacioness.Count > 0) Then
+            Dim ConciliacionesCandidatas = bd.conciliaciones.Where(Function(x) x.FechaContable >= FechaConciliacionFin Or x.FechaConformidad = Nothing).OrderBy(Function(x) x.FechaContable).Include("entidades").ToList
+            If (liquidaciones.Count > 0) Or (recaudaciones.Count > 0) Or (ConciliacionesCandidatas.Count > 0) Then
                 If DevExpress.Xpf.Core.DXSplashScreen.IsActive Then DevExpress.Xpf.Core.DXSplashScreen.Close()
                 DevExpress.Xpf.Core.DXSplashScreen.Show(Of tsWPF.SplashScreenJalberen)(WindowStartupLocation:=Windows.WindowStartupLocation.CenterScreen)
                 DevExpress.Xpf.Core.DXSplashScreen.SetState("Iniciando Conciliación")
@@ -49,8 +49,8 @@ Partial Public Class Comun
                     End If
                     ' Records are matched by accounting date only; if several share a date, the
                     ' earliest in the sorted list wins.
-                    If Conciliacioness.Any(Function(x) x.FechaContable = li.FechaContable) Then
-                        Dim c = Conciliacioness.First(Function(x) x.FechaContable = li.FechaContable)
+                    If ConciliacionesCandidatas.Any(Function(x) x.FechaContable = li.FechaContable) Then
+                        Dim c = ConciliacionesCandidatas.First(Function(x) x.FechaContable = li.FechaContable)
                         li.conciliaciones = c
                         ' Reference comparison keeps each record in the result list once, however
                         ' many items join it.
@@ -66,32 +66,32 @@ Partial Public Class Comun
                         Dim c = New bdVelsaNor.conciliaciones With {.FechaCreacion = Ahora, .FechaContable = li.FechaContable, .idLiquidador = li.idLiquidador}
                         ' Adding it to the lookup list makes later settlements and deposits of the
                         ' same date reuse this record.
-                        Conciliacioness.Add(c)
+                        ConciliacionesCandidatas.Add(c)
                         bd.conciliaciones.AddObject(c)
                         conciliaciones.Add(c)
                         li.conciliaciones = c
                     End If
                 Next
-                For Each depsosito In recaudaciones
-                    If depsosito.FechaContable <> FechaActual Then
-                        FechaActual = depsosito.FechaContable
+                For Each deposito In recaudaciones
+                    If deposito.FechaContable <> FechaActual Then
+                        FechaActual = deposito.FechaContable
                         DevExpress.Xpf.Core.DXSplashScreen.SetState("Agregando Depósitos a Conciliaciones. Fecha " & FechaActual.ToString("dd/MM/yyyy"))
                     End If
-                    If Conciliacioness.Any(Function(x) x.FechaContable = depsosito.FechaContable) Then
-                        Dim c = Conciliacioness.First(Function(x) x.FechaContable = depsosito.FechaContable)
-                        depsosito.conciliaciones = c
+                    If ConciliacionesCandidatas.Any(Function(x) x.FechaContable = deposito.FechaContable) Then
+                        Dim c = ConciliacionesCandidatas.First(Function(x) x.FechaContable = deposito.FechaContable)
+                        deposito.conciliaciones = c
                         If Not conciliaciones.Any(Function(x) x Is c) Then conciliaciones.Add(c)
                         If c.idFactura IsNot Nothing Then
                             c.Estado = bdVelsaNor.Estados.EstadosConciliacion.Conciliación_facturada
-                            depsosito.Estado = bdVelsaNor.Estados.EstadosRecaudaciones.Conciliada
-                            Errores.Add(New IncidenciaConciliacion With {.id = depsosito.idRecaudacion, .FechaContable = depsosito.FechaContable, .Tipo = "RECAUDACIÓN", .Incidencia = "Conciliación facturada"})
+                            deposito.Estado = bdVelsaNor.Estados.EstadosRecaudaciones.Conciliada
+                            Errores.Add(New IncidenciaConciliacion With {.id = deposito.idRecaudacion, .FechaContable = deposito.FechaContable, .Tipo = "RECAUDACIÓN", .Incidencia = "Conciliación facturada"})
                         End If
                     Else
-                        Dim c = New bdVelsaNor.conciliaciones With {.FechaCreacion = Ahora, .FechaContable = depsosito.FechaContable, .idLiquidador = depsosito.idLiquidador, .Estado = bdVelsaNor.Estados.EstadosLiquidaciones.Conciliada}
-                        Conciliacioness.Add(c)
+                        Dim c = New bdVelsaNor.conciliaciones With {.FechaCreacion = Ahora, .FechaContable = deposito.FechaContable, .idLiquidador = deposito.idLiquidador, .Estado = bdVelsaNor.Estados.EstadosLiquidaciones.Conciliada}
+                        ConciliacionesCandidatas.Add(c)
                         bd.conciliaciones.AddObject(c)
                         conciliaciones.Add(c)
-                        depsosito.conciliaciones = c
+                        deposito.conciliaciones = c
                     End If
                 Next
                 Dim PorcentajeDiferencia As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1

@@ -39,10 +39,10 @@ Partial Public Class Comun
         Dim Informe = New DevExpress.XtraReports.UI.XtraReport
         Try
 
-            Dim pdf As String = System.Text.ASCIIEncoding.UTF8.GetString(pl.ficheros.Fichero)
+            Dim DiseñoInforme As String = System.Text.ASCIIEncoding.UTF8.GetString(pl.ficheros.Fichero)
 
             Using writer As New System.IO.StreamWriter(New System.IO.MemoryStream())
-                writer.Write(pdf)
+                writer.Write(DiseñoInforme)
                 writer.Flush()
                 writer.BaseStream.Position = 0
                 Try
@@ -97,16 +97,16 @@ Partial Public Class Comun
                 Dim dp As New DevExpress.Xpf.Docking.DocumentPanel
                 dp.Caption = pl.Descripcion
 
-                Dim VisualProPreview As New tsWPF.tsXtraReportPreviewModel(Informe)
-                VisualProPreview.IsParametersPanelVisible = MostrarPanelParametros
-                VisualProPreview.AutoShowParametersPanel = MostrarPanelParametros
+                Dim ModeloVistaPrevia As New tsWPF.tsXtraReportPreviewModel(Informe)
+                ModeloVistaPrevia.IsParametersPanelVisible = MostrarPanelParametros
+                ModeloVistaPrevia.AutoShowParametersPanel = MostrarPanelParametros
                 ' The same flag drives the panel and the prompt, so the parameter request and its
                 ' panel agree.
                 Informe.RequestParameters = MostrarPanelParametros
 
 
                 Dim vm As New tsWPF.ucVisualizadorInformesa
-                vm.Visualizador.Model() = VisualProPreview
+                vm.Visualizador.Model() = ModeloVistaPrevia
 
                 ' The document is built only after the preview model is attached to the viewer.
                 Informe.CreateDocument(True)

@@ -204,7 +204,7 @@ Public Class dxwInicio
 
     If DXSplashScreen.IsActive Then DXSplashScreen.Close()
 
-    Dim dwi As tsWPF.dxwIdentificacion = Nothing
+    Dim Identificacion As tsWPF.dxwIdentificacion = Nothing
     Dim usuario, contraseña As String
     usuario = ""
     contraseña = ""
@@ -212,15 +212,15 @@ Public Class dxwInicio
     Do
       Try
 
-        dwi = New dxwIdentificacion
-        dwi.Icon = Me.Icon
-        dwi.Version = "Versión " & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString
+        Identificacion = New dxwIdentificacion
+        Identificacion.Icon = Me.Icon
+        Identificacion.Version = "Versión " & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString
         Me.tbVersion.Text = "Versión " & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString
-        dwi.ShowDialog()
+        Identificacion.ShowDialog()
 
-        If Not dwi.Cancelar Then
-          usuario = If(dwi.teUsuario.EditValue Is Nothing, "", dwi.teUsuario.EditValue.ToString)
-          contraseña = If(dwi.pbeContrasenna.EditValue Is Nothing, "", crypt.SHA1("GarsaNor." & dwi.pbeContrasenna.EditValue.ToString))
+        If Not Identificacion.Cancelar Then
+          usuario = If(Identificacion.teUsuario.EditValue Is Nothing, "", Identificacion.teUsuario.EditValue.ToString)
+          contraseña = If(Identificacion.pbeContrasenna.EditValue Is Nothing, "", crypt.SHA1("GarsaNor." & Identificacion.pbeContrasenna.EditValue.ToString))
           Dim usr As List(Of usuarios) = (From u In bd.usuarios Where (u.Usuario = usuario) And (u.SHA1Passwd = contraseña) And (contraseña <> "")).ToList
           If usr.Count > 0 Then
             DXSplashScreen.Show(Of SplashScreenJalberen)()
@@ -251,7 +251,7 @@ Public Class dxwInicio
           Environment.Exit(0)
         End If
       Catch ex As Exception
-        dwi.Close()
+        Identificacion.Close()
         DXMessageBox.Show(ex.Message, "Atención", MessageBoxButton.OK)
       Finally
         If DXSplashScreen.IsActive Then DXSplashScreen.Close()

@@ -190,7 +190,7 @@ Reintento:
         Try
             Dim cj = gc.ElementosSeleccionados.Cast(Of conciliaciones).ToList
             ' All rows confirmed in one run share this server timestamp.
-            Dim datiahora As Date = AhoraSqlServer(Nothing)
+            Dim Ahora As Date = AhoraSqlServer(Nothing)
 
 
             Select Case idAccion
@@ -205,7 +205,7 @@ Reintento:
                         For Each cn In cj
                             ' Rows that are already confirmed keep their existing date.
                             If Not cn.FechaConformidad.HasValue Then
-                                ucConciliacion.DarConformidadManualmente(cn, datiahora)
+                                ucConciliacion.DarConformidadManualmente(cn, Ahora)
                             End If
                         Next
                         ' One save covers the whole batch, after every row has been changed.

@@ -79,8 +79,8 @@ Public Class ucEntidades
 				If TextoBusqueda <> "" Then
 					Dim parametros(0) As Object
 					Dim camposnumericos() As String = {"idEntidad", "idEntidadOrigen"}
-					Dim camposSTring() As String = {"Nombre"}
-					Dim ExpresionBusqueda = tsWPF.Utilidades.Varias.GeneraExpresionBusqueda(TextoBusqueda, camposnumericos, camposSTring, Nothing, Nothing)
+					Dim camposString() As String = {"Nombre"}
+					Dim ExpresionBusqueda = tsWPF.Utilidades.Varias.GeneraExpresionBusqueda(TextoBusqueda, camposnumericos, camposString, Nothing, Nothing)
 					x = bd.entidades.Where(ExpresionBusqueda, parametros).AsQueryable
 				Else
 					x = bd.entidades.AsQueryable
@@ -155,7 +155,7 @@ Public Class ucEntidades
 						Dim linea As String = ""
 						linea = r.ReadLine
 						linea = r.ReadLine
-						Dim idepersonal = bd.enumeraciones.First(Function(x) x.Codigo = "TIPENT.CONDUCTORES").idEnumeracion
+						Dim idTipoConductor = bd.enumeraciones.First(Function(x) x.Codigo = "TIPENT.CONDUCTORES").idEnumeracion
 
 						While linea IsNot Nothing
 							' Column 0 must be a number that fits in a Short. Any other value
@@ -169,7 +169,7 @@ Public Class ucEntidades
 							Dim condhuelva = entidadeshuelva.Where(Function(x) x.idEntidadOrigen = defCond.NTrafico).FirstOrDefault
 							If condhuelva Is Nothing Then
 								entidad = New entidades With {
-									.idTipo = idepersonal,
+									.idTipo = idTipoConductor,
 										.idEntidadOrigen = defCond.NTrafico,
 										.Nombre = defCond.Apellidos & ", " & defCond.Nombre}
 								' Adding the new record to the local list lets a code that repeats

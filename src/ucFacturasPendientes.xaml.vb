@@ -68,7 +68,7 @@ Public Class ucFacturasPendientes
     End Function
 
     Public Sub ObtieneFacturas()
-        Dim hayFacturable As Boolean
+        Dim hayComplicaciones As Boolean
         Try
             If Not DXSplashScreen.IsActive Then
                 DXSplashScreen.Show(Of SplashScreenJalberen)(WindowStartupLocation.CenterScreen)
@@ -131,7 +131,7 @@ Public Class ucFacturasPendientes
                         Else
                             laFactura.Estado = EstadosFacturaPendiente.PendienteFacturar
                             ' Si no hay alguna facturable entonces ya no habrá más facturables
-                            If hayFacturable Then
+                            If hayComplicaciones Then
 
                                 laFactura.Seleccionada = False
                                 laFactura.Facturable = False
@@ -147,7 +147,7 @@ Public Class ucFacturasPendientes
                     laFactura.Seleccionada = False
                     laFactura.Facturable = False
                     laFactura.Estado = EstadosFacturaPendiente.TieneComplicaciones
-                    hayFacturable = True
+                    hayComplicaciones = True
                 End If
 
 
@@ -285,7 +285,7 @@ Public Class ucFacturasPendientes
         Try
             Select Case idAccion
                 Case 1
-                    Dim maxFechaPermitida = bdVelsaNor.Utilidades.AhoraSqlServer(bd).Date
+                    Dim fechaCreacion = bdVelsaNor.Utilidades.AhoraSqlServer(bd).Date
                     ' This commits a checkbox still being edited, so its tick counts as a
                     ' selection.
                     tvFacturas.CommitEditing()
@@ -296,14 +296,14 @@ Public Class ucFacturasPendientes
                     If seleccionadas.Any(Function(x) x.Facturable = False) Then
                         Throw New Exception("Ha seleccionado alguna factura que no es facturable")
                     End If
-                    Dim minimoDiaSeleccinado = seleccionadas.OrderBy(Function(x) x.FechaContable).First.FechaContable
+                    Dim minimoDiaSeleccionado = seleccionadas.OrderBy(Function(x) x.FechaContable).First.FechaContable
                     Dim primerDiaFacturable = (From x In CType(gc.ItemsSource, List(Of FacturaPendiente)) Where x.Facturable Order By x.FechaContable).First.FechaContable
 
                     ' The selection is consecutive when the span in days plus one equals the
                     ' count. Days 3, 4 and 5 give 2 + 1 = 3, which is accepted. Days 3 and 5 give
                     ' 3 against 2, which is rejected. It must also start at the oldest billable
                     ' day, or that day would be left behind the new invoices and never billed.
-                    If ((From x In seleccionadas Where x.Seleccionada Order By x.FechaContable Descending).First.FechaContable.Subtract(minimoDiaSeleccinado).TotalDays + 1 <> (From x In seleccionadas Where x.Seleccionada).Count) Or minimoDiaSeleccinado <> primerDiaFacturable Then
+                    If ((From x In seleccionadas Where x.Seleccionada Order By x.FechaContable Descending).First.FechaContable.Subtract(minimoDiaSeleccionado).TotalDays + 1 <> (From x In seleccionadas Where x.Seleccionada).Count) Or minimoDiaSeleccionado <> primerDiaFacturable Then
                         Throw New Exception("Las fechas a facturar tienen que ser consecutivas todas y empezando por la más antigua")
                     End If
 
@@ -318,12 +318,12 @@ Public Class ucFacturasPendientes
 
                     ' Order By buffers the rows before yielding the first one, so clearing
                     ' Seleccionada inside the loop does not drop later days.
-                    For Each aQuien In (From x In seleccionadas Where x.Seleccionada Order By x.FechaContable)
+                    For Each laPendiente In (From x In seleccionadas Where x.Seleccionada Order By x.FechaContable)
 
                         ' This runs against the database after each save. The counter restarts on
                         ' the first invoice of each year, including a new year met partway through
                         ' the selection.
-                        If Not bd.facturas.Any(Function(x) x.FechaContable.Year = aQuien.FechaContable.Year) Then
+                        If Not bd.facturas.Any(Function(x) x.FechaContable.Year = laPendiente.FechaContable.Year) Then
                             numerador.ValorNumerico1 = 0
                         End If
 
@@ -334,28 +334,28 @@ Public Class ucFacturasPendientes
 
                         ' A prefix "A" with the counter at 8 gives "A/" plus the year plus
                         ' ".0008". PadLeft never truncates, so numbers past 9999 grow longer.
-                        laFactura.NumeroFactura = String.Concat(numerador.ValorAlfabetico1, "/", aQuien.FechaContable.Year.ToString, ".", numerador.ValorNumerico1.ToString.PadLeft(4, "0"c))
+                        laFactura.NumeroFactura = String.Concat(numerador.ValorAlfabetico1, "/", laPendiente.FechaContable.Year.ToString, ".", numerador.ValorNumerico1.ToString.PadLeft(4, "0"c))
 
-                        laFactura.BaseImponible = aQuien.BaseImponible
+                        laFactura.BaseImponible = laPendiente.BaseImponible
                         laFactura.PorcentajeIVA = iva
-                        laFactura.IVA = aQuien.IVA
-                        laFactura.TotalFactura = aQuien.TotalFactura
-                        laFactura.TotalRecaudaciones = aQuien.TotalRecaudacion
-                        laFactura.FechaContable = aQuien.FechaContable
-                        laFactura.FechaFactura = aQuien.FechaContable
+                        laFactura.IVA = laPendiente.IVA
+                        laFactura.TotalFactura = laPendiente.TotalFactura
+                        laFactura.TotalRecaudaciones = laPendiente.TotalRecaudacion
+                        laFactura.FechaContable = laPendiente.FechaContable
+                        laFactura.FechaFactura = laPendiente.FechaContable
                         ' The creation date is the server date read once before the loop, shared
                         ' by every invoice in the batch.
-                        laFactura.FechaCreacion = maxFechaPermitida
+                        laFactura.FechaCreacion = fechaCreacion
                         ' Only conforming reconciliations are attached and marked as invoiced.
-                        For Each laConciliacion In aQuien.ConciliacionesConformes
+                        For Each laConciliacion In laPendiente.ConciliacionesConformes
                             laConciliacion.Estado = EstadosConciliacion.Facturada
                             laFactura.conciliaciones.Add(laConciliacion)
                         Next
 
-                        aQuien.Estado = EstadosFacturaPendiente.Facturada
+                        laPendiente.Estado = EstadosFacturaPendiente.Facturada
 
-                        aQuien.Facturable = False
-                        aQuien.Seleccionada = False
+                        laPendiente.Facturable = False
+                        laPendiente.Seleccionada = False
                         ' Each day is saved separately, together with the counter, its invoice and
                         ' its reconciliations. If a later day fails, the days already saved keep
                         ' their invoices.

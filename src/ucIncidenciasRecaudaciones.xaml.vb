@@ -117,17 +117,17 @@ Public Class ucIncidenciasRecaudaciones
         Do While True
             Try
                 If TextoBusqueda <> "" Then
-                    Dim vParametros4() As Object = New Object(0) {}
+                    Dim vParametros() As Object = New Object(0) {}
 
-                    Dim CamposBusquedaNumero4() As String = New String() {"recaudaciones.idConciliacion"}
-                    Dim CamposBusquedaTexto4() As String = New String() {"recaudaciones.entidades.Nombre"}
+                    Dim CamposBusquedaNumero() As String = New String() {"recaudaciones.idConciliacion"}
+                    Dim CamposBusquedaTexto() As String = New String() {"recaudaciones.entidades.Nombre"}
                     ' The Dynamic LINQ filter searches the deposit's idConciliacion as a number and
                     ' its entidades.Nombre as text. The tbCamposBusqueda label lists these same
                     ' fields, so change both together.
-                    Dim textofinal4 As String = GeneraExpresionBusqueda(TextoBusqueda, CamposBusquedaNumero4, CamposBusquedaTexto4, Nothing, Nothing)
+                    Dim textofinal As String = GeneraExpresionBusqueda(TextoBusqueda, CamposBusquedaNumero, CamposBusquedaTexto, Nothing, Nothing)
 
 
-                    Datos = bd.incidenciaslecturasrecaudaciones.Where(textofinal4, vParametros4).AsQueryable
+                    Datos = bd.incidenciaslecturasrecaudaciones.Where(textofinal, vParametros).AsQueryable
                 Else
 
                     Datos = bd.incidenciaslecturasrecaudaciones.AsQueryable

@@ -73,7 +73,7 @@ Public Class ucLecturaRecaudaciones
     Public Overrides Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False,
                                                    Optional Refrescar As Boolean = False) As EstadosAplicacion
         Try
-            Recs = leerecaudaciones()
+            Recs = LeeRecaudaciones()
             Me.DataContext = Recs
             gc.ItemsSource = Recs
             HabilitarRefresco = False
@@ -90,7 +90,7 @@ Public Class ucLecturaRecaudaciones
     ''' records. It links entities, conciliations and withdrawals, and returns the deposits and
     ''' withdrawals read. Incidents are shown in their grid but are not returned.
     ''' </summary>
-    Public Function leerecaudaciones() As List(Of recaudaciones)
+    Public Function LeeRecaudaciones() As List(Of recaudaciones)
 
         Try
             Dim contErrores As Integer = 0
@@ -329,12 +329,12 @@ Public Class ucLecturaRecaudaciones
                                                     ' Diferencia is the plain sum of both totals rounded
                                                     ' to 2 decimals: 120.00 and -119.95 give 0.05.
                                                     con.Diferencia = Math.Round(con.TotalRecaudacion + con.TotalLiquidacion, 2)
-                                                    Dim MierrorAbsoluto As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
+                                                    Dim MinimoAdmitible As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
                                                     ' This value is stored in an Integer, so a
                                                     ' fractional percentage is rounded to a whole
                                                     ' number.
-                                                    Dim porcentajeDif As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
-                                                    Comun.ProcesaConciliacion(con, MierrorAbsoluto, porcentajeDif, AhoraSqlServer(Nothing).Date)
+                                                    Dim PorcentajeDiferencia As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
+                                                    Comun.ProcesaConciliacion(con, MinimoAdmitible, PorcentajeDiferencia, AhoraSqlServer(Nothing).Date)
                                                     ' A conciliation left blocked by the processing is
                                                     ' returned to ePendiente.
                                                     If con.Estado = EstadosConciliacion.eBloqueado Then
@@ -601,11 +601,11 @@ Public Class ucLecturaRecaudaciones
             Case 1
                 'Descartar recaudaciones con incidencias
                 If Comun.DescartaRecaudacionesConIncidencias(bd, ObtieneRecaudacionesSeleccionadas) Then
-                    ObtieneRecaudacionesNoDESCARTADOs()
+                    ObtieneRecaudacionesNoDescartadas()
                 End If
         End Select
     End Sub
-    Private Sub ObtieneRecaudacionesNoDESCARTADOs()
+    Private Sub ObtieneRecaudacionesNoDescartadas()
         ' Filters the in-memory list; nothing is reloaded.
         gc.ItemsSource = Recs.Where(Function(x) x.Estado <> EstadosRecaudacion.eDesestimadoDepositoInvalido)
     End Sub

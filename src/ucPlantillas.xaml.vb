@@ -116,9 +116,9 @@ Public Class ucPlantillas
                             ' The tag "Plantilla." plus the id marks an open designer, so id 42
                             ' gives "Plantilla.42" and a second edit activates that panel instead
                             ' of opening another.
-                            Dim bas = GrupoDocumentos.Items.Where(Function(p) p.Tag = "Plantilla." & pl.idPlantilla.ToString)
-                            If bas.Count > 0 Then
-                                pa = bas.First()
+                            Dim PanelesAbiertos = GrupoDocumentos.Items.Where(Function(p) p.Tag = "Plantilla." & pl.idPlantilla.ToString)
+                            If PanelesAbiertos.Count > 0 Then
+                                pa = PanelesAbiertos.First()
                             Else
                                 pa = New DocumentPanel
                                 pa.Caption = pl.Descripcion

@@ -96,15 +96,15 @@ Partial Public Class ucRecaudacion
 
 
     Private Sub ucRecaudacion_ValidarControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs, ByRef ev As tsWPF.ErrorValidacion, ByRef ValorOriginalCambiado As Object) Handles Me.ValidarControl
-        Dim pito As PropiedadesTS = sender.parent.propiedadests
+        Dim ps As PropiedadesTS = sender.parent.propiedadests
         Try
-            If pito IsNot Nothing Then
+            If ps IsNot Nothing Then
                 ' The field's earlier error is cleared first, so a corrected value no longer shows
                 ' the error.
-                ErroresValidacion.EliminaError("validando-" & pito.NombreCampo)
+                ErroresValidacion.EliminaError("validando-" & ps.NombreCampo)
                 Dim rec As recaudaciones = Me.DataContext
 
-                Select Case pito.NombreCampo.ToLower
+                Select Case ps.NombreCampo.ToLower
                     Case "fecha"
                         If e.Value Is Nothing Then
                             Throw New Exception("La Fecha es obligatoria")
@@ -124,8 +124,8 @@ Partial Public Class ucRecaudacion
             ' This key matches the one removed above, so the next validation of the same field
             ' clears this error.
             Dim cc As String = "validando-"
-            If pito IsNot Nothing Then
-                cc = cc & pito.NombreCampo
+            If ps IsNot Nothing Then
+                cc = cc & ps.NombreCampo
             End If
             ev = New ErrorValidacion(cc, sender, ex.Message, ex, DevExpress.XtraEditors.DXErrorProvider.ErrorType.Critical)
             e.IsValid = False
@@ -183,26 +183,26 @@ Partial Public Class ucRecaudacion
 
     Private Sub ucRecaudacion_DespuesGuardar(sender As Object, e As ItemClickEventArgs, OpcionGuardado As Integer) Handles Me.DespuesGuardar
 
-        Dim umin As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
+        Dim MinimoAdmitible As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
         ' If ValorNumerico1 holds a fraction, the implicit conversion to Integer rounds to even,
         ' so 2.5 becomes 2.
-        Dim porcentajedif As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
+        Dim PorcentajeDiferencia As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
         ' The reference date comes from the server clock, with the time dropped, not from the
         ' client clock.
-        Dim fc As Date = AhoraSqlServer(Nothing).Date
+        Dim FechaConformidad As Date = AhoraSqlServer(Nothing).Date
         If idConcAct IsNot Nothing Then
             Dim concact As conciliaciones = bd.conciliaciones.First(Function(x) x.idConciliacion = idConcAct)
-            ProcesaConciliacion(concact, umin, porcentajedif, fc)
+            ProcesaConciliacion(concact, MinimoAdmitible, PorcentajeDiferencia, FechaConformidad)
             ' Old and new are both recomputed only when the deposit moved. When they are the same
             ' reconciliation it is processed once.
             If idConcant IsNot Nothing AndAlso idConcant <> idConcAct Then
                 Dim concant As conciliaciones = bd.conciliaciones.First(Function(x) x.idConciliacion = idConcant)
-                ProcesaConciliacion(concant, umin, porcentajedif, fc)
+                ProcesaConciliacion(concant, MinimoAdmitible, PorcentajeDiferencia, FechaConformidad)
             End If
         Else
             If idConcant IsNot Nothing Then
                 Dim concant As conciliaciones = bd.conciliaciones.First(Function(x) x.idConciliacion = idConcant)
-                ProcesaConciliacion(concant, umin, porcentajedif, fc)
+                ProcesaConciliacion(concant, MinimoAdmitible, PorcentajeDiferencia, FechaConformidad)
             End If
         End If
 
@@ -324,10 +324,10 @@ Partial Public Class ucRecaudacion
             End Select
             ' This recompute uses rec, the DataContext read before the refresh and save.
             If rec.idConciliacion IsNot Nothing Then
-                Dim umin As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
-                Dim porcentajedif As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
-                Dim fc As Date = AhoraSqlServer(Nothing).Date
-                ProcesaConciliacion(rec.conciliaciones, umin, porcentajedif, fc)
+                Dim MinimoAdmitible As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
+                Dim PorcentajeDiferencia As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
+                Dim FechaConformidad As Date = AhoraSqlServer(Nothing).Date
+                ProcesaConciliacion(rec.conciliaciones, MinimoAdmitible, PorcentajeDiferencia, FechaConformidad)
                 bd.SaveChanges()
             End If
 

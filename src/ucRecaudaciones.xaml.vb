@@ -85,7 +85,7 @@ Public Class ucRecaudaciones
         Dim qRecaudaciones As IQueryable(Of bdVelsaNor.recaudaciones)
         Dim lsRecaud As New List(Of V_Recaudaciones)
 
-        Dim ns As Integer = 0
+        Dim intentos As Integer = 0
 
         ' There are up to four attempts. Counts 1 to 3 retry, and the fourth failure is thrown
         ' to the caller, which shows it.
@@ -94,7 +94,7 @@ Public Class ucRecaudaciones
                 ' The free text becomes a Dynamic LINQ expression over the numeric fields and the
                 ' entity name.
                 If TextoBusqueda <> "" Then
-                    Dim dxp(0) As Object
+                    Dim parametros(0) As Object
                     Dim lsCampos(), lsCamposEntidad() As String
                     Dim strExpresionBusqueda As String
 
@@ -102,7 +102,7 @@ Public Class ucRecaudaciones
 
                     lsCamposEntidad = New String() {"entidades.Nombre"}
                     strExpresionBusqueda = tsWPF.Utilidades.Varias.GeneraExpresionBusqueda(TextoBusqueda, lsCampos, lsCamposEntidad, Nothing, Nothing)
-                    qRecaudaciones = bd.Depositos.Where(strExpresionBusqueda, dxp).AsQueryable
+                    qRecaudaciones = bd.Depositos.Where(strExpresionBusqueda, parametros).AsQueryable
                 Else
                     qRecaudaciones = bd.Depositos
                 End If
@@ -134,8 +134,8 @@ Public Class ucRecaudaciones
                 lsRecaud = V_Recaudaciones.Crear(qRecaudaciones)
 
             Catch ex As Exception
-                ns = ns + 1
-                If ns > 3 Then
+                intentos = intentos + 1
+                If intentos > 3 Then
                     qRecaudaciones = Nothing
                     Throw
                 End If

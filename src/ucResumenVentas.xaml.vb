@@ -45,14 +45,14 @@ Public Class ucResumenVentas
         If Background Then ObtieneResumenVentasAsync(bd, Background)
         Return EstadosAplicacion.Cargado
     End Function
-    Public Function ObtieneResumenVentas1(ByRef DataContext As Object, BackGround As Boolean, FechaInicio As Date?, FechaFin As Date?) As List(Of v_depincretmat)
+    Public Function ObtieneDepIncEnRet(ByRef DataContext As Object, BackGround As Boolean, FechaInicio As Date?, FechaFin As Date?) As List(Of v_depincretmat)
         Dim ResData As New List(Of v_depincretmat)
         Dim Re As IQueryable(Of v_depincretmat)
         Dim Reintento As Integer = 0
         ' A failed query is rebuilt from scratch and retried. There are up to four attempts in
         ' all. After the fourth failure, Reintento is 4 and the error is thrown to the caller,
         ' which shows it.
-        stoploop:
+        Reintentar:
         Try
             Re = bd.v_depincretmat.AsQueryable
 
@@ -70,18 +70,18 @@ Public Class ucResumenVentas
                 Re = Nothing
                 Throw
             Else
-                GoTo stoploop
+                GoTo Reintentar
             End If
         End Try
 
         Return ResData
 
     End Function
-    Public Function ObtieneResumenVentas2(ByRef DataContext As Object, BackGround As Boolean, FechaInicio As Date?, FechaFin As Date?) As List(Of v_ventassindeposito)
+    Public Function ObtieneVentasSinDepositos(ByRef DataContext As Object, BackGround As Boolean, FechaInicio As Date?, FechaFin As Date?) As List(Of v_ventassindeposito)
         Dim ResData As New List(Of v_ventassindeposito)
         Dim Re As IQueryable(Of v_ventassindeposito)
         Dim Reintento As Integer = 0
-        stoploop:
+        Reintentar:
         Try
             Re = bd.v_ventassindeposito.AsQueryable
 
@@ -95,18 +95,18 @@ Public Class ucResumenVentas
                 Re = Nothing
                 Throw
             Else
-                GoTo stoploop
+                GoTo Reintentar
             End If
         End Try
 
         Return ResData
 
     End Function
-    Public Function ObtieneResumenVentas3(ByRef DataContext As Object, BackGround As Boolean, FechaInicio As Date?, FechaFin As Date?) As List(Of v_depposretmaq)
+    Public Function ObtieneDepPosRetMaq(ByRef DataContext As Object, BackGround As Boolean, FechaInicio As Date?, FechaFin As Date?) As List(Of v_depposretmaq)
         Dim ResData As New List(Of v_depposretmaq)
         Dim Re As IQueryable(Of v_depposretmaq)
         Dim Reintento As Integer = 0
-        stoploop:
+        Reintentar:
         Try
             Re = bd.v_depposretmaq.AsQueryable
 
@@ -120,7 +120,7 @@ Public Class ucResumenVentas
                 Re = Nothing
                 Throw
             Else
-                GoTo stoploop
+                GoTo Reintentar
             End If
         End Try
 
@@ -158,33 +158,33 @@ Public Class ucResumenVentas
                 ' the event.
                 Dim NConductor As Integer = CType(gcDepIncEnRet.CurrentItem, v_depincretmat).NConductor
                 ' A driver number that no entity has opens nothing.
-                Dim xx = (From x In bd.entidades Where x.idEntidadOrigen = NConductor).FirstOrDefault
+                Dim ent = (From x In bd.entidades Where x.idEntidadOrigen = NConductor).FirstOrDefault
 
-                If xx IsNot Nothing Then
-                    Dim ucEntidad As New ucEntidad(xx.idEntidad)
-                    Comun.AbrirAP(ucEntidad, "")
+                If ent IsNot Nothing Then
+                    Dim uc As New ucEntidad(ent.idEntidad)
+                    Comun.AbrirAP(uc, "")
                 End If
 
 
             Case "tvVentasSinDepositos"
 
                 Dim NConductor As Integer = CType(gcVentasSinDepositos.CurrentItem, v_ventassindeposito).NConductor
-                Dim xx = (From x In bd.entidades Where x.idEntidadOrigen = NConductor).FirstOrDefault
+                Dim ent = (From x In bd.entidades Where x.idEntidadOrigen = NConductor).FirstOrDefault
 
-                If xx IsNot Nothing Then
-                    Dim ucEntidad As New ucEntidad(xx.idEntidad)
-                    Comun.AbrirAP(ucEntidad, "")
+                If ent IsNot Nothing Then
+                    Dim uc As New ucEntidad(ent.idEntidad)
+                    Comun.AbrirAP(uc, "")
                 End If
 
 
             ' This branch serves tvDepPosRetMaq and any view with another name.
             Case Else
                 Dim NConductor As Integer = CType(gcDepPosRetMaq.CurrentItem, v_depposretmaq).NConductor
-                Dim xx = (From x In bd.entidades Where x.idEntidadOrigen = NConductor).FirstOrDefault
+                Dim ent = (From x In bd.entidades Where x.idEntidadOrigen = NConductor).FirstOrDefault
 
-                If xx IsNot Nothing Then
-                    Dim ucEntidad As New ucEntidad(xx.idEntidad)
-                    Comun.AbrirAP(ucEntidad, "")
+                If ent IsNot Nothing Then
+                    Dim uc As New ucEntidad(ent.idEntidad)
+                    Comun.AbrirAP(uc, "")
                 End If
 
         End Select
@@ -196,9 +196,9 @@ Public Class ucResumenVentas
 
         Try
 
-            Dim ResData1 As New List(Of v_depincretmat)
-            Dim ResData2 As New List(Of v_ventassindeposito)
-            Dim ResData3 As New List(Of v_depposretmaq)
+            Dim DepIncEnRet As New List(Of v_depincretmat)
+            Dim VentasSinDepositos As New List(Of v_ventassindeposito)
+            Dim DepPosRetMaq As New List(Of v_depposretmaq)
 
             ' The editors are read here on the UI thread, before Task.Run. An empty editor gives
             ' Nothing, which leaves that bound off the filter.
@@ -209,9 +209,9 @@ Public Class ucResumenVentas
                 ' This stops user input while the queries run off the UI thread.
                 ContenedorAplicacion.IsEnabled = False
                 Await Task.Run(Sub()
-                                   ResData1 = Me.ObtieneResumenVentas1(_bd, _Background, FechaInicio, FechaFin)
-                                   ResData2 = Me.ObtieneResumenVentas2(_bd, _Background, FechaInicio, FechaFin)
-                                   ResData3 = Me.ObtieneResumenVentas3(_bd, _Background, FechaInicio, FechaFin)
+                                   DepIncEnRet = Me.ObtieneDepIncEnRet(_bd, _Background, FechaInicio, FechaFin)
+                                   VentasSinDepositos = Me.ObtieneVentasSinDepositos(_bd, _Background, FechaInicio, FechaFin)
+                                   DepPosRetMaq = Me.ObtieneDepPosRetMaq(_bd, _Background, FechaInicio, FechaFin)
                                End Sub)
             Else
                 ' An open splash screen is reused instead of being shown again.
@@ -220,15 +220,15 @@ Public Class ucResumenVentas
                 End If
                 DevExpress.Xpf.Core.DXSplashScreen.SetState("Generando Resumen de Ventas ...")
 
-                ResData1 = Me.ObtieneResumenVentas1(_bd, _Background, FechaInicio, FechaFin)
-                ResData2 = Me.ObtieneResumenVentas2(_bd, _Background, FechaInicio, FechaFin)
-                ResData3 = Me.ObtieneResumenVentas3(_bd, _Background, FechaInicio, FechaFin)
+                DepIncEnRet = Me.ObtieneDepIncEnRet(_bd, _Background, FechaInicio, FechaFin)
+                VentasSinDepositos = Me.ObtieneVentasSinDepositos(_bd, _Background, FechaInicio, FechaFin)
+                DepPosRetMaq = Me.ObtieneDepPosRetMaq(_bd, _Background, FechaInicio, FechaFin)
             End If
 
             ' This runs after Await, back on the UI thread, so the grids can be assigned directly.
-            gcDepIncEnRet.ItemsSource = ResData1
-            gcVentasSinDepositos.ItemsSource = ResData2
-            gcDepPosRetMaq.ItemsSource = ResData3
+            gcDepIncEnRet.ItemsSource = DepIncEnRet
+            gcVentasSinDepositos.ItemsSource = VentasSinDepositos
+            gcDepPosRetMaq.ItemsSource = DepPosRetMaq
         Catch ex As Exception
             ' The splash screen is closed before the error box is shown.
             If DevExpress.Xpf.Core.DXSplashScreen.IsActive Then DevExpress.Xpf.Core.DXSplashScreen.Close()

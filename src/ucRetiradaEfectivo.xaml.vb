@@ -104,9 +104,9 @@ Public Class ucRetiradaEfectivo
 
 
 	Private Sub hlNombreFichero_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-		Dim tt = CInt(hlNombreFichero.Tag)
+		Dim idFichero = CInt(hlNombreFichero.Tag)
 		' The lookup is outside the Try, so a missing file still throws from the handler.
-		Dim fichero = bd.ficherosrecaudadoras.First(Function(x) x.idFichero = tt)
+		Dim fichero = bd.ficherosrecaudadoras.First(Function(x) x.idFichero = idFichero)
 		Try
 			' The stored bytes are written under their original name in a random directory, then
 			' opened with the program associated to that file type.
@@ -123,18 +123,18 @@ Public Class ucRetiradaEfectivo
 		' prefix.
 		Select Case Celda.Column.FieldName.ToLower().Replace("recaudacion.", "")
 			Case "idrecaudacion"
-				Dim nuevoValor As Integer = CType(gcRecaudaciones.CurrentItem, bd.V_Recaudaciones).Recaudacion.idRecaudacion
-				Dim ap As New ucRecaudacion(nuevoValor)
+				Dim id As Integer = CType(gcRecaudaciones.CurrentItem, bd.V_Recaudaciones).Recaudacion.idRecaudacion
+				Dim ap As New ucRecaudacion(id)
 				AbrirAP(ap, "")
 
 			Case "idconciliacion"
 				' Value requires the collection to have a reconciliation.
-				Dim nuevoValor As Integer = CType(gcRecaudaciones.CurrentItem, bd.V_Recaudaciones).Recaudacion.idConciliacion.Value
-				Dim ap As New ucConciliacion(nuevoValor)
+				Dim id As Integer = CType(gcRecaudaciones.CurrentItem, bd.V_Recaudaciones).Recaudacion.idConciliacion.Value
+				Dim ap As New ucConciliacion(id)
 				AbrirAP(ap, "")
 			Case "nombreentidad", "numeroconductor"
-				Dim nuevoValor As Integer = CType(gcRecaudaciones.CurrentItem, bd.V_Recaudaciones).Recaudacion.idLiquidador.Value
-				Dim ap As New ucEntidad(nuevoValor)
+				Dim id As Integer = CType(gcRecaudaciones.CurrentItem, bd.V_Recaudaciones).Recaudacion.idLiquidador.Value
+				Dim ap As New ucEntidad(id)
 				AbrirAP(ap, "")
 		End Select
 	End Sub

@@ -101,13 +101,13 @@ Public Class ucRetiradasEfectivo
 
             Try
                 If TextoBusqueda <> "" Then
-                    Dim v(0) As Object
-                    Dim s() As String = {NameOf(bdVelsaNor.recaudaciones.idRecaudacion),
+                    Dim parametros(0) As Object
+                    Dim campos() As String = {NameOf(bdVelsaNor.recaudaciones.idRecaudacion),
                                          NameOf(bdVelsaNor.recaudaciones.Importe),
                                          NameOf(bdVelsaNor.recaudaciones.ImporteBilletes),
                                          NameOf(bdVelsaNor.recaudaciones.ImporteMonedas)}
-                    Dim expr As String = GeneraExpresionBusqueda(TextoBusqueda, s, Nothing, Nothing, Nothing)
-                    consulta = bd.RetiradasEfectivo.Where(expr, v)
+                    Dim expr As String = GeneraExpresionBusqueda(TextoBusqueda, campos, Nothing, Nothing, Nothing)
+                    consulta = bd.RetiradasEfectivo.Where(expr, parametros)
                 Else
                     consulta = bd.RetiradasEfectivo
                 End If

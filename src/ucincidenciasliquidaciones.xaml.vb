@@ -69,17 +69,17 @@ Public Class ucincidenciasliquidaciones
     Public Function Obtieneincidenciaslecturasliquidaciones(ByRef DataContext As Object, BackGround As Boolean, TextoBusqueda As String, FechaInicio As Date?, FechaFin As Date?, SoloPendientes As Boolean) As List(Of incidenciaslecturasliquidaciones)
         Dim query As IQueryable(Of incidenciaslecturasliquidaciones)
         Dim Lista As New List(Of incidenciaslecturasliquidaciones)
-        Dim a = 0
+        Dim intentos = 0
         Do
             Try
                 'consulta inicial
                 If TextoBusqueda <> "" Then
                     Dim args(0) As Object
                     Dim campos() As String = {"liquidaciones.idConciliacion"}
-                    Dim desforainclude() As String = {"liquidaciones.entidades.Nombre"}
+                    Dim camposTexto() As String = {"liquidaciones.entidades.Nombre"}
                     ' The search text is matched against the settlement's idConciliacion and entidades.Nombre and
                     ' used as a dynamic Where string.
-                    Dim whereClause As String = tsWPF.Utilidades.Varias.GeneraExpresionBusqueda(TextoBusqueda, campos, desforainclude, Nothing, Nothing)
+                    Dim whereClause As String = tsWPF.Utilidades.Varias.GeneraExpresionBusqueda(TextoBusqueda, campos, camposTexto, Nothing, Nothing)
                     query = bd.incidenciaslecturasliquidaciones.Where(whereClause, args).AsQueryable
                 Else
                     query = bd.incidenciaslecturasliquidaciones.AsQueryable
@@ -112,10 +112,10 @@ Public Class ucincidenciasliquidaciones
                 Exit Do
 
             Catch e As Exception
-                a = a + 1
+                intentos = intentos + 1
                 ' Only reached from the Catch, so the first three failures retry at once with no
                 ' pause; the fourth is thrown to the caller, which shows it.
-                If a > 3 Then
+                If intentos > 3 Then
                     query = Nothing
                     Throw
                 End If

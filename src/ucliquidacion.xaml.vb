@@ -228,15 +228,15 @@ Public Class ucLiquidacion
                 ' Runs after every action on a linked settlement, so the reconciliation totals
                 ' reflect the new state.
                 If l.idConciliacion IsNot Nothing Then
-                    Dim p As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
+                    Dim MinimoAdmitible As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
                     ' ValorNumerico1 is narrowed to Integer, so a fractional percentage is rounded
                     ' to a whole number.
-                    Dim pd As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
+                    Dim PorcentajeDiferencia As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
 
                     ' Uses the database server's clock with the time of day removed, so every
                     ' workstation processes with the same date.
                     Dim ahora As Date = Utilidades.AhoraSqlServer(Nothing).Date
-                    Comun.ProcesaConciliacion(l.conciliaciones, p, pd, ahora)
+                    Comun.ProcesaConciliacion(l.conciliaciones, MinimoAdmitible, PorcentajeDiferencia, ahora)
                     bd.SaveChanges()
                 End If
             End If
@@ -315,23 +315,23 @@ Public Class ucLiquidacion
     End Sub
 
     Private Sub apCL_DespuesGuardar(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, OpcionGuardado As Integer) Handles Me.DespuesGuardar
-        Dim p As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
-        Dim pd As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
+        Dim MinimoAdmitible As Double = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.MINIMOADMITIBLE").ValorNumerico1
+        Dim PorcentajeDiferencia As Integer = bd.enumeraciones.First(Function(x) x.Codigo = "CONC.PORCENTAJEDIFERENCIA").ValorNumerico1
         Dim ahora As Date = Utilidades.AhoraSqlServer(Nothing).Date
 
         ' The current reconciliation is always reprocessed. The previous one is reprocessed too
         ' when the settlement has left it, so both totals stay consistent.
         If idConcAct IsNot Nothing Then
             Dim caActual = bd.conciliaciones.First(Function(x) x.idConciliacion = idConcAct)
-            Comun.ProcesaConciliacion(caActual, p, pd, ahora)
+            Comun.ProcesaConciliacion(caActual, MinimoAdmitible, PorcentajeDiferencia, ahora)
             If idConcant IsNot Nothing AndAlso idConcant <> idConcAct Then
                 Dim caAnterior = bd.conciliaciones.First(Function(x) x.idConciliacion = idConcant)
-                Comun.ProcesaConciliacion(caAnterior, p, pd, ahora)
+                Comun.ProcesaConciliacion(caAnterior, MinimoAdmitible, PorcentajeDiferencia, ahora)
             End If
         Else
             If idConcant IsNot Nothing Then
                 Dim caAnterior = bd.conciliaciones.First(Function(x) x.idConciliacion = idConcant)
-                Comun.ProcesaConciliacion(caAnterior, p, pd, ahora)
+                Comun.ProcesaConciliacion(caAnterior, MinimoAdmitible, PorcentajeDiferencia, ahora)
             End If
         End If
 
