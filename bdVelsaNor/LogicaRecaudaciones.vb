@@ -1,4 +1,4 @@
-' Rows of the deposit and withdrawal lists, the collecting machines' lines, and the holder ucRecaudacion saves through.
+' Rows of the deposit and withdrawal lists, and the collecting machines' lines.
 Imports System.Data.Entity
 Imports System.Globalization
 
@@ -105,10 +105,5 @@ Namespace bdVelsaNor
             If s.Trim = "" Then Return Nothing
             Return Integer.Parse(s, CultureInfo.InvariantCulture)
         End Function
-    End Class
-
-    ' The deposit ucRecaudacion is saving (its AntesGuardar reads it inside queries).
-    Public Class db
-        Public Property tu As recaudaciones
     End Class
 End Namespace

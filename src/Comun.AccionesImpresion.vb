@@ -163,11 +163,10 @@ Partial Public Class Comun
             If idPlantilla = 0 Then Throw New Exception("Seleccione primero la plantilla a imprimir")
             Dim xr As New XtraReport
 
-            Dim ss = bd.plantillas
             ' OverwriteChanges reloads the template row from the database, so a layout saved
             ' elsewhere replaces any copy already cached in this context.
-            ss.MergeOption = MergeOption.OverwriteChanges
-            Dim plantilla = (From x In ss Where x.idPlantilla = idPlantilla).First
+            bd.plantillas.MergeOption = MergeOption.OverwriteChanges
+            Dim plantilla = (From x In bd.plantillas Where x.idPlantilla = idPlantilla).First
             Dim Cadena As String = System.Text.Encoding.UTF8.GetString(plantilla.ficheros.Fichero)
 
             Using writer As New IO.StreamWriter(New IO.MemoryStream())

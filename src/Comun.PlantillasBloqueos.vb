@@ -8,7 +8,6 @@ Partial Public Class Comun
     ''' box, never thrown to the caller.
     ''' </summary>
     Friend Shared Sub MuestraImpresos(bd As bdVelsaNor.velsanorEntities, idPlantilla As Integer, Datasource As Object, GrupoDocumentos As DocumentGroup, dc As DevExpress.Xpf.Docking.DockController, FicheroDestino As String, Optional Parametros As System.Collections.Hashtable = Nothing, Optional MostrarPanelParametros As Boolean = False)
-        Dim fk As Integer = idPlantilla
         Try
 
             ' An Integer equals Nothing only when it is 0, so an id of 0 counts as no template
@@ -21,7 +20,7 @@ Partial Public Class Comun
             ' entity already cached in this context.
             bd.plantillas.MergeOption = Objects.MergeOption.OverwriteChanges
             ' First throws when no template has this id; the message box below reports it.
-            Dim pl As bdVelsaNor.plantillas = bd.plantillas.Where(Function(x) x.idPlantilla = fk).First()
+            Dim pl As bdVelsaNor.plantillas = bd.plantillas.Where(Function(x) x.idPlantilla = idPlantilla).First()
             Dim nombre As String = pl.enumeraciones.Codigo
 
 
@@ -187,9 +186,7 @@ Partial Public Class Comun
         Try
             Dim lsBloqueos As List(Of bdVelsaNor.bloqueos)
 
-            Dim bd As New bdVelsaNor.velsanorEntities
-
-            bd = bdVelsaNor.Utilidades.NuevaConexion(bdVelsaNor.Utilidades.CbdVelsanor, False)
+            Dim bd As bdVelsaNor.velsanorEntities = bdVelsaNor.Utilidades.NuevaConexion(bdVelsaNor.Utilidades.CbdVelsanor, False)
 
 
             lsBloqueos = (From x In bd.bloqueos

@@ -265,9 +265,7 @@ Public Class dxwInicio
   Private Sub dxwInicio_Closed(sender As Object, e As EventArgs) Handles Me.Closed
     Try
       If idSesion > 0 Then
-        Dim bdt As New velsanorEntities
-
-        bdt = NuevaConexion(CbdVelsanor, False)
+        Dim bdt As velsanorEntities = NuevaConexion(CbdVelsanor, False)
         bdt.DeleteObject(bdt.Sesiones.First(Function(x) x.idSesion = idSesion))
         bdt.SaveChanges()
       End If
@@ -278,9 +276,7 @@ Public Class dxwInicio
 
   Private Sub Temporizador_Elapsed(sender As Object, e As ElapsedEventArgs) Handles Temporizador.Elapsed
     Try
-      Dim bdt As New velsanorEntities
-
-      bdt = NuevaConexion(CbdVelsanor, False)
+      Dim bdt As velsanorEntities = NuevaConexion(CbdVelsanor, False)
 
       Dim Usu As usuarios = bdt.usuarios.First(Function(x) x.idUsuario = dsc.idUsuario)
       Dim fecha As DateTime = bdt.ExecuteStoreQuery(Of DateTime)("SELECT GETDATE() AS CurrentDateTime").First

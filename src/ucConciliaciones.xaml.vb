@@ -116,13 +116,9 @@ Public Class ucConciliaciones
             Catch ex As Exception
                 intFallos += 1
                 If intFallos > 3 Then
-                    Datos = Nothing
                     Throw
-                Else
-                    GoTo Reintento
                 End If
             End Try
-Reintento:
         Loop
         Return lsSalida
     End Function

@@ -90,7 +90,6 @@ Public Class ucEntidades
 			Catch ex As Exception
 				n += 1
 				If n > 3 Then
-					x = Nothing
 					Throw
 				End If
 				Continue Do
@@ -184,9 +183,9 @@ Public Class ucEntidades
 							' Only digits, comma and minus are kept from column 4, so "1.234,56 €"
 							' becomes "1234,56". A lone "-" means zero, and an empty result makes
 							' Double.Parse throw.
-							For i = 0 To CStr(linea.Split(vbTab)(4)).Length - 1
-								If "1234567890,-".Contains(CStr(linea.Split(vbTab)(4)).Substring(i, 1)) Then
-									saldo &= CStr(linea.Split(vbTab)(4)).Substring(i, 1)
+							For i = 0 To linea.Split(vbTab)(4).Length - 1
+								If "1234567890,-".Contains(linea.Split(vbTab)(4).Substring(i, 1)) Then
+									saldo &= linea.Split(vbTab)(4).Substring(i, 1)
 								End If
 							Next
 							If saldo = "-" Then
@@ -229,10 +228,6 @@ Public Class ucEntidades
 			Case Else
 		End Select
 	End Sub
-End Class
-
-Partial Public Class ucEntidades
-	Inherits tsUserControl
 
 	Public Async Sub ObtieneEntidadesAsync(bd As velsanorEntities, Background As Boolean)
 		Try
@@ -258,7 +253,7 @@ Partial Public Class ucEntidades
 			End If
 			DXMessageBox.Show(ex.Message, "Error")
 		Finally
-			ContenedorAplicacion.IsEnabled = (True)
+			ContenedorAplicacion.IsEnabled = True
 			If DXSplashScreen.IsActive Then
 				DXSplashScreen.Close()
 			End If

@@ -82,7 +82,6 @@ Reintento:
             If Reintentos <= 3 Then
                 GoTo Reintento
             Else
-                l = Nothing
                 Throw
             End If
         End Try
@@ -156,8 +155,7 @@ Reintento:
     Private Sub ucFacturas_ImprimirPlantilla(sender As Object, e As ItemClickEventArgs, idPlantilla As Integer) Handles Me.ImprimirPlantilla
         ' An id of zero or less means no template has been chosen yet.
         If idPlantilla > 0 Then
-            Dim facturas As New List(Of facturas)
-            facturas = ObtienefacturasSeleccionadas(True)
+            Dim facturas As List(Of facturas) = ObtieneFacturasSeleccionadas(True)
 
             Comun.MuestraImpresos(bd, idPlantilla, facturas, Comun.dg, ApCabLin.dm.DockController, "", Nothing, False)
         Else
@@ -166,7 +164,7 @@ Reintento:
     End Sub
 
 
-    Private Function ObtienefacturasSeleccionadas(Optional UsarAgrupamiento As Boolean = False) As List(Of facturas)
+    Private Function ObtieneFacturasSeleccionadas(Optional UsarAgrupamiento As Boolean = False) As List(Of facturas)
 
         Dim l = From c As facturas In gc.ElementosSeleccionados
 

@@ -207,32 +207,22 @@ Public Class ucFacturasPendientes
                 Dim laLiquidacion = CType(gcLiquidaciones.CurrentItem, liquidaciones)
                 Select Case Celda.Column.FieldName.ToLower
                     Case "idliquidacion"
-                        Dim ventana As tsUserControl = Nothing
-                        ventana = New ucLiquidacion(laLiquidacion.idLiquidacion)
-                        AbrirAP(ventana, "")
+                        AbrirAP(New ucLiquidacion(laLiquidacion.idLiquidacion), "")
                     Case "idconciliacion"
                         ' A settlement without a reconciliation has none to open.
                         If laLiquidacion.idConciliacion.HasValue Then
-                            Dim ventana As tsUserControl = Nothing
-                            ventana = New ucConciliacion(laLiquidacion.idConciliacion)
-                            AbrirAP(ventana, "")
+                            AbrirAP(New ucConciliacion(laLiquidacion.idConciliacion), "")
                         End If
                     Case "entidades.nombre", "entidades.identidadorigen"
-                        Dim ventana As tsUserControl = Nothing
-                        ventana = New ucEntidad(laLiquidacion.idLiquidador)
-                        AbrirAP(ventana, "")
+                        AbrirAP(New ucEntidad(laLiquidacion.idLiquidador), "")
                 End Select
             Case "gcrecaudaciones"
                 Dim laRecaudacion = CType(gcRecaudaciones.CurrentItem, recaudaciones)
                 Select Case Celda.Column.FieldName.ToLower
                     Case "idrecaudacion"
-                        Dim ventana As tsUserControl = Nothing
-                        ventana = New ucRecaudacion(laRecaudacion.idRecaudacion)
-                        AbrirAP(ventana, "")
+                        AbrirAP(New ucRecaudacion(laRecaudacion.idRecaudacion), "")
                     Case "entidades.nombre", "entidades.identidadorigen"
-                        Dim ventana As tsUserControl = Nothing
-                        ventana = New ucEntidad(laRecaudacion.idLiquidador)
-                        AbrirAP(ventana, "")
+                        AbrirAP(New ucEntidad(laRecaudacion.idLiquidador), "")
                 End Select
 
             Case "gcconciliacionespendientes", "gcconciliacionesconformes"
@@ -246,13 +236,9 @@ Public Class ucFacturasPendientes
                 End If
                 Select Case Celda.Column.FieldName.ToLower
                     Case "idconciliacion"
-                        Dim ventana As tsUserControl = Nothing
-                        ventana = New ucConciliacion(laConciliacion.idConciliacion)
-                        AbrirAP(ventana, "")
+                        AbrirAP(New ucConciliacion(laConciliacion.idConciliacion), "")
                     Case "entidades.nombre", "entidades.identidadorigen"
-                        Dim ventana As tsUserControl = Nothing
-                        ventana = New ucEntidad(laConciliacion.idLiquidador)
-                        AbrirAP(ventana, "")
+                        AbrirAP(New ucEntidad(laConciliacion.idLiquidador), "")
                 End Select
 
         End Select

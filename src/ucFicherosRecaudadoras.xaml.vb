@@ -95,7 +95,6 @@ Partial Public Class ucFicherosRecaudadoras
             Catch ex As Exception
                 reintentos += 1
                 If reintentos > 3 Then
-                    ficherosrecaudadoras = Nothing
                     Throw
                 End If
                 Continue While
@@ -188,8 +187,7 @@ Partial Public Class ucFicherosRecaudadoras
 
         ' A value of 0 or less means no template was chosen.
         If idPlantilla > 0 Then
-            Dim ficherosrecaudadoras As New List(Of ficherosrecaudadoras)
-            ficherosrecaudadoras = ObtieneficherosrecaudadorasSeleccionadas(True)
+            Dim ficherosrecaudadoras As List(Of ficherosrecaudadoras) = ObtieneficherosrecaudadorasSeleccionadas(True)
 
             Comun.MuestraImpresos(bd, idPlantilla, ficherosrecaudadoras, Comun.dg, ApCabLin.dm.DockController, "", Nothing, False)
         Else

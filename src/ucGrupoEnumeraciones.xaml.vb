@@ -74,9 +74,8 @@ Public Class ucGrupoEnumeraciones
             gr = New gruposenumeraciones
             Estado = EstadosAplicacion.Nuevo
         Else
-            Dim me_idGrupo = _idGrupo
             ' First throws if no group has this id.
-            gr = (From X In bd.gruposenumeraciones Where X.idGrupoEnumeracion = me_idGrupo).First
+            gr = (From X In bd.gruposenumeraciones Where X.idGrupoEnumeracion = _idGrupo).First
             Estado = EstadosAplicacion.Edicion
         End If
         DataContext = gr

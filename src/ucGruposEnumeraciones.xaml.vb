@@ -47,11 +47,10 @@ Public Class ucGruposEnumeraciones
     Public Overrides Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False, Optional Refrescar As Boolean = False) As EstadosAplicacion
 
         Try
-            Dim lENT = From g In bd.gruposenumeraciones Select g
             ' ToList runs the query here, inside the Try, so load errors reach the message box.
-            Dim lw = (From g In lENT Where g.Oculto = False).ToList
-            DataContext = lw
-            gc.ItemsSource = lw
+            Dim Grupos = (From g In bd.gruposenumeraciones Where g.Oculto = False).ToList
+            DataContext = Grupos
+            gc.ItemsSource = Grupos
         Catch ex As Exception
             ' The splash is closed first so it does not stay over the error message.
             If DevExpress.Xpf.Core.DXSplashScreen.IsActive Then DevExpress.Xpf.Core.DXSplashScreen.Close()

@@ -151,9 +151,6 @@ Public Class ucIncidenciasRecaudaciones
             Catch ex As Exception
                 Intentos += 1
                 If Intentos > 3 Then
-                    Datos = Nothing
-
-
                     Throw
                 Else
                     Continue Do
@@ -263,7 +260,6 @@ Public Class ucIncidenciasRecaudaciones
         FieldName = Celda.Column.FieldName.ToLower
         Select Case FieldName
             Case "idrecaudacion"
-                Dim re = CType(gc.CurrentItem, incidenciaslecturasrecaudaciones)
                 Dim idRecaudacion = CType(gc.CurrentItem, incidenciaslecturasrecaudaciones).idRecaudacion
 
                 ' Incidents with no idRecaudacion have no collection record to open, so the

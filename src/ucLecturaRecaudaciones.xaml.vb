@@ -273,7 +273,6 @@ Public Class ucLecturaRecaudaciones
                                 r1.Importe = r.Importe
                                 r1.ImporteBilletes = r.ImporteBilletes
                                 r1.ImporteMonedas = r.ImporteMonedas
-                                r1.Linea = linea
                                 Dim TipoEntidad As String = "TIPENT.CONDUCTORES"
                                 ' The entity type is used only when an entity has to be created.
                                 ' EXCHANGE lines create TIPENT.EMPREC entities instead of drivers.
@@ -561,7 +560,7 @@ Public Class ucLecturaRecaudaciones
             Case ("idRecaudacion").ToLower
                 Dim idRecaudacion As Integer?
                 ' The view named "tv" is the main grid. Any other view is the incident grid.
-                If ((Celda.View).Name).ToLower = "tv" Then
+                If Celda.View.Name.ToLower = "tv" Then
                     idRecaudacion = CType(gc.CurrentItem, recaudaciones).idRecaudacion
                 Else
                     idRecaudacion = CType(gcIncidencias.CurrentItem, incidenciaslecturasrecaudaciones).idRecaudacion

@@ -118,7 +118,6 @@ Public Class ucLiquidaciones
             Catch ex As Exception
                 FailCount += 1
                 If FailCount > 3 Then
-                    liqs = Nothing
                     Throw
                 End If
                 Continue While

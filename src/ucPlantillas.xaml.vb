@@ -99,8 +99,6 @@ Public Class ucPlantillas
                                 xr.LoadLayout(sw.BaseStream)
                             End Using
                         Else
-                            Dim esp = pl.enumeraciones.Codigo
-
                             xr = New DevExpress.XtraReports.UI.XtraReport
                         End If
 
@@ -112,7 +110,6 @@ Public Class ucPlantillas
                         Dim pa As DocumentPanel
 
                         With ApCabLin.dm.DockController
-                            Dim gd = GrupoDocumentos
                             ' The tag "Plantilla." plus the id marks an open designer, so id 42
                             ' gives "Plantilla.42" and a second edit activates that panel instead
                             ' of opening another.
@@ -127,7 +124,7 @@ Public Class ucPlantillas
                                 ' longer finds it and the next edit builds a new designer.
                                 pa.ClosingBehavior = ClosingBehavior.ImmediatelyRemove
                                 pa.Tag = "Plantilla." & pl.idPlantilla.ToString
-                                gd.Items.Add(pa)
+                                GrupoDocumentos.Items.Add(pa)
                             End If
 
                             .Activate(pa)

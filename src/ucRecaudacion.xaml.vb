@@ -135,19 +135,18 @@ Partial Public Class ucRecaudacion
     Private Sub ucRecaudacion_AntesGuardar(sender As Object, e As ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As Hashtable, OpcionGuardado As Integer) Handles Me.AntesGuardar
         Dim errores As New Hashtable
         Try
-            Dim mbd As New db
-            mbd.tu = Me.DataContext
+            Dim rec As recaudaciones = Me.DataContext
             ' The reconciliation linked before this save is recorded here. DespuesGuardar reads
             ' these fields to recompute both the old and new reconciliations, so it depends on
             ' this handler having run first.
-            idConcant = mbd.tu.idConciliacion
+            idConcant = rec.idConciliacion
             idConcAct = Nothing
             Dim concant As conciliaciones = Nothing
             Dim concact As conciliaciones = Nothing
             ' The target reconciliation is the one with the same FechaContable and liquidator,
             ' whatever the deposit was linked to before.
-            If mbd.tu.idLiquidador IsNot Nothing AndAlso bd.conciliaciones.Any(Function(x) x.FechaContable = mbd.tu.FechaContable.Value And x.idLiquidador = mbd.tu.idLiquidador) Then
-                concact = bd.conciliaciones.First(Function(x) x.FechaContable = mbd.tu.FechaContable And x.idLiquidador = mbd.tu.idLiquidador)
+            If rec.idLiquidador IsNot Nothing AndAlso bd.conciliaciones.Any(Function(x) x.FechaContable = rec.FechaContable.Value And x.idLiquidador = rec.idLiquidador) Then
+                concact = bd.conciliaciones.First(Function(x) x.FechaContable = rec.FechaContable And x.idLiquidador = rec.idLiquidador)
                 If concact.idFactura IsNot Nothing Then
                     Throw New Exception("No son posibles los cambios, la conciliación nº " & concact.idConciliacion.ToString & " ya está facturada")
                 End If
@@ -167,12 +166,12 @@ Partial Public Class ucRecaudacion
             If idConcAct IsNot Nothing Then concact.FechaConformidad = Nothing
             ' EstadoAGuardar is reset to Ninguno after every save. An ordinary save therefore
             ' writes Ninguno, and only the discard action writes Descartado.
-            mbd.tu.Estado = EstadoAGuardar
+            rec.Estado = EstadoAGuardar
             ' Relinks only when the reconciliation changes or there was none before. When no
             ' reconciliation matches the date and liquidator, concact is Nothing and the deposit
             ' is unlinked.
             If (idConcAct Is Nothing OrElse (idConcAct IsNot Nothing AndAlso (idConcant IsNot Nothing AndAlso idConcant <> idConcAct OrElse idConcant Is Nothing))) Then
-                mbd.tu.conciliaciones = concact
+                rec.conciliaciones = concact
             End If
         Catch ex As Exception
             errores.Add("ALMACENAR-ERROR", ex.Message)

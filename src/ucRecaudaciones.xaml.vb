@@ -107,9 +107,7 @@ Public Class ucRecaudaciones
                     qRecaudaciones = bd.Depositos
                 End If
 
-                If Entidad Is Nothing Then
-                    qRecaudaciones = From l In qRecaudaciones
-                Else
+                If Entidad IsNot Nothing Then
                     qRecaudaciones = From l In qRecaudaciones
                                      Where l.idLiquidador = Entidad.Value
                 End If
@@ -136,7 +134,6 @@ Public Class ucRecaudaciones
             Catch ex As Exception
                 intentos = intentos + 1
                 If intentos > 3 Then
-                    qRecaudaciones = Nothing
                     Throw
                 End If
                 Continue While

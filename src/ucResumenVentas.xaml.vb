@@ -67,7 +67,6 @@ Public Class ucResumenVentas
         Catch ex As Exception
             Reintento += 1
             If Reintento > 3 Then
-                Re = Nothing
                 Throw
             Else
                 GoTo Reintentar
@@ -92,7 +91,6 @@ Public Class ucResumenVentas
         Catch ex As Exception
             Reintento += 1
             If Reintento > 3 Then
-                Re = Nothing
                 Throw
             Else
                 GoTo Reintentar
@@ -117,7 +115,6 @@ Public Class ucResumenVentas
         Catch ex As Exception
             Reintento += 1
             If Reintento > 3 Then
-                Re = Nothing
                 Throw
             Else
                 GoTo Reintentar
@@ -191,9 +188,6 @@ Public Class ucResumenVentas
     End Sub
 
     Public Async Sub ObtieneResumenVentasAsync(bd As velsanorEntities, Background As Boolean)
-        Dim _Background = Background
-        Dim _bd As velsanorEntities = bd
-
         Try
 
             Dim DepIncEnRet As New List(Of v_depincretmat)
@@ -205,13 +199,13 @@ Public Class ucResumenVentas
             Dim FechaInicio As Date? = teFechaInicial.EditValue
             Dim FechaFin As Date? = teFechaFinal.EditValue
 
-            If _Background Then
+            If Background Then
                 ' This stops user input while the queries run off the UI thread.
                 ContenedorAplicacion.IsEnabled = False
                 Await Task.Run(Sub()
-                                   DepIncEnRet = Me.ObtieneDepIncEnRet(_bd, _Background, FechaInicio, FechaFin)
-                                   VentasSinDepositos = Me.ObtieneVentasSinDepositos(_bd, _Background, FechaInicio, FechaFin)
-                                   DepPosRetMaq = Me.ObtieneDepPosRetMaq(_bd, _Background, FechaInicio, FechaFin)
+                                   DepIncEnRet = Me.ObtieneDepIncEnRet(bd, Background, FechaInicio, FechaFin)
+                                   VentasSinDepositos = Me.ObtieneVentasSinDepositos(bd, Background, FechaInicio, FechaFin)
+                                   DepPosRetMaq = Me.ObtieneDepPosRetMaq(bd, Background, FechaInicio, FechaFin)
                                End Sub)
             Else
                 ' An open splash screen is reused instead of being shown again.
@@ -220,9 +214,9 @@ Public Class ucResumenVentas
                 End If
                 DevExpress.Xpf.Core.DXSplashScreen.SetState("Generando Resumen de Ventas ...")
 
-                DepIncEnRet = Me.ObtieneDepIncEnRet(_bd, _Background, FechaInicio, FechaFin)
-                VentasSinDepositos = Me.ObtieneVentasSinDepositos(_bd, _Background, FechaInicio, FechaFin)
-                DepPosRetMaq = Me.ObtieneDepPosRetMaq(_bd, _Background, FechaInicio, FechaFin)
+                DepIncEnRet = Me.ObtieneDepIncEnRet(bd, Background, FechaInicio, FechaFin)
+                VentasSinDepositos = Me.ObtieneVentasSinDepositos(bd, Background, FechaInicio, FechaFin)
+                DepPosRetMaq = Me.ObtieneDepPosRetMaq(bd, Background, FechaInicio, FechaFin)
             End If
 
             ' This runs after Await, back on the UI thread, so the grids can be assigned directly.

@@ -29,14 +29,14 @@ Public Class ucRetiradaEfectivo
 		If FuerzaNuevo Or Not _idRecaudacion.HasValue Then Throw New Exception("No soportado")
 
 		' First throws if no collection has this id.
-		Dim mdc = New With {.ts = bd.recaudaciones.First(Function(re) re.idRecaudacion = _idRecaudacion)}
+		Dim rec = bd.recaudaciones.First(Function(re) re.idRecaudacion = _idRecaudacion)
 
-		DataContext = mdc.ts
-		gcIncidencias.ItemsSource = mdc.ts.incidenciaslecturasrecaudaciones
+		DataContext = rec
+		gcIncidencias.ItemsSource = rec.incidenciaslecturasrecaudaciones
 
 		' A collection belongs to this withdrawal when either its note or its coin withdrawal id
 		' equals this record's id, so one withdrawal can cover collections through both links.
-		gcRecaudaciones.ItemsSource = bdVelsaNor.V_Recaudaciones.Crear(bd.recaudaciones.OrderBy(Function(x) x.FechaLecturaContadora).Where(Function(x) (x.idRetiradaBilletes = mdc.ts.idRecaudacion OrElse x.idRetiradaMonedas = mdc.ts.idRecaudacion)))
+		gcRecaudaciones.ItemsSource = bdVelsaNor.V_Recaudaciones.Crear(bd.recaudaciones.OrderBy(Function(x) x.FechaLecturaContadora).Where(Function(x) (x.idRetiradaBilletes = rec.idRecaudacion OrElse x.idRetiradaMonedas = rec.idRecaudacion)))
 		Return tsWPF.EstadosAplicacion.Modificar
 	End Function
 

@@ -144,7 +144,6 @@ Public Class ucRetiradasEfectivo
                 ' The first try plus three retries makes four attempts. The fourth failure is
                 ' thrown to the caller, which shows it.
                 If Intentos > 3 Then
-                    consulta = Nothing
                     Throw
                 End If
             End Try

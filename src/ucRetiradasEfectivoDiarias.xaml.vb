@@ -92,7 +92,6 @@ Reintento:
             ' it.
             Reintentos = Reintentos + 1
             If Reintentos > 3 Then
-                Retirada = Nothing
                 Throw
             End If
             GoTo Reintento

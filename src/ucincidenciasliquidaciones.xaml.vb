@@ -116,7 +116,6 @@ Public Class ucincidenciasliquidaciones
                 ' Only reached from the Catch, so the first three failures retry at once with no
                 ' pause; the fourth is thrown to the caller, which shows it.
                 If intentos > 3 Then
-                    query = Nothing
                     Throw
                 End If
             End Try

@@ -301,7 +301,6 @@ Public Class ucLiquidacion
     End Sub
     Private Sub Hyperlink_Click(sender As Object, e As RoutedEventArgs)
         Dim idliq As Integer = DirectCast(sender.tag, Integer)
-        Dim uc As New ucLiquidacion
         Comun.AbrirAP(New ucLiquidacion(idliq), "")
     End Sub
     Private Sub hlConciliacion_Click(sender As Object, e As RoutedEventArgs)
@@ -310,7 +309,6 @@ Public Class ucLiquidacion
     End Sub
     Private Sub hlConductor_Click(sender As Object, e As RoutedEventArgs)
         Dim ident As Integer = DirectCast(sender.tag, Integer)
-        Dim uc As New ucEntidad
         Comun.AbrirAP(New ucEntidad(ident), "")
     End Sub
 
@@ -404,17 +402,12 @@ Public Class ucLiquidacion
             Dim lt = CType(e.Row, liquidacionestalonarios)
             Select Case e.Column.FieldName.ToLower
                 Case "numeroinicial"
-                    Dim nib As Integer = CType(e.Value, Integer)
-                    Dim nf As Integer = lt.NumeroFinal
-                    ' The range is inclusive. For example, 101 to 150 gives 50 - 101 + 1...
-                    ' rather, 150 - 101 + 1 = 50 tickets. The new value comes from e.Value, the
-                    ' other end from the row.
-                    lt.NumeroBilletes = nf - nib + 1
+                    ' The range is inclusive: 101 to 150 gives 150 - 101 + 1 = 50 tickets. The new
+                    ' value comes from e.Value, the other end from the row.
+                    lt.NumeroBilletes = lt.NumeroFinal - CType(e.Value, Integer) + 1
                     CalculaImporte(lt)
                 Case "numerofinal"
-                    Dim nfb As Integer = CType(e.Value, Integer)
-                    Dim ni As Integer = lt.NumeroInicial
-                    lt.NumeroBilletes = nfb - ni + 1
+                    lt.NumeroBilletes = CType(e.Value, Integer) - lt.NumeroInicial + 1
                     CalculaImporte(lt)
                 Case "idtalonario"
                     CalculaImporte(lt)
