@@ -17,14 +17,6 @@ Namespace bdVelsaNor
             eErrorDepositosConRetiradas = 8
         End Enum
 
-        Public Enum EstadosRecaudaciones
-            Conciliada = 2
-        End Enum
-
-        Public Enum EstadosFacturas
-            Ninguno = 0
-        End Enum
-
         ' liquidaciones.Estado: 0 counted, 1 discarded, 3 pending closure (blocks conformity).
         Public Enum EstadosLiquidacion
             Conformada = 0
@@ -54,10 +46,6 @@ Namespace bdVelsaNor
             SinLiquidacionesORecaudaciones = 11
             DiferenciaNoAceptada = 12
             eBloqueado = 13
-        End Enum
-
-        Public Enum EstadosConciliaciones
-            Conforme_tecnico = 2
         End Enum
 
         ' conciliaciones.ModoConciliacion: 0 automatic, Nothing not agreed.

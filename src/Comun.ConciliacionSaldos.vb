@@ -7,13 +7,11 @@ Partial Public Class Comun
 
 
     Friend Shared Sub ProcesaConciliacion(c As bdVelsaNor.conciliaciones, MinimoAdmitible As Double, PorcentajeDiferencia As Integer, FechaConformidad As Date)
-        Dim im As IncidenciaConciliacion = Nothing
-
         With c
 
-            .TotalLiquidacion = .liquidaciones.Where(Function(x) x.Estado = 0).Sum(Function(x) x.Importe)
+            .TotalLiquidacion = .liquidaciones.Where(Function(x) x.Estado = bdVelsaNor.Estados.EstadosLiquidacion.Conformada).Sum(Function(x) x.Importe)
 
-            .TotalRecaudacion = .recaudaciones.Where(Function(x) x.Estado = 0).Sum(Function(x) x.Importe)
+            .TotalRecaudacion = .recaudaciones.Where(Function(x) x.Estado = bdVelsaNor.Estados.EstadosRecaudacion.Ninguno).Sum(Function(x) x.Importe)
 
             .Diferencia = Math.Round(.TotalRecaudacion - .TotalLiquidacion, 2)
 
@@ -21,20 +19,21 @@ Partial Public Class Comun
             ' sets it.
             .ModoConciliacion = Nothing
 
-            ' The counts include entries of every Estado, while the totals sum only Estado 0. With
-            ' no settlements and nothing collected, this check is passed and the next one decides.
+            ' The counts include entries of every Estado, while the totals sum only the counted
+            ' ones (Conformada, Ninguno). With no settlements and nothing collected, this check is
+            ' passed and the next one decides.
             If c.liquidaciones.Count = 0 And (c.TotalRecaudacion > 0) Then
-                .Estado = 11 ' pte derivar Sin liquidaciones localizadas para conciliar
+                .Estado = bdVelsaNor.Estados.EstadosConciliacion.SinLiquidacionesORecaudaciones ' pte derivar Sin liquidaciones localizadas para conciliar
                 Exit Sub
             End If
             If c.recaudaciones.Count = 0 Then
-                .Estado = 11 ' pte derivar Sin recaudaciones localizadas para conciliar
+                .Estado = bdVelsaNor.Estados.EstadosConciliacion.SinLiquidacionesORecaudaciones ' pte derivar Sin recaudaciones localizadas para conciliar
                 Exit Sub
             End If
-            ' Estado 1 entries are left out of the totals but do not block. Any other non-zero
-            ' Estado stops the reconciliation.
-            If c.liquidaciones.Any(Function(x) x.Estado <> 0 And x.Estado <> 1) Or c.recaudaciones.Any(Function(x) x.Estado <> 0 And Not x.Estado = 1) Then
-                .Estado = 13 ' pte derivar Incidencia conciliacion No se puede conciliar Existen incidencias sin conciliar
+            ' Discarded entries are left out of the totals but do not block. Any other state stops
+            ' the reconciliation.
+            If c.liquidaciones.Any(Function(x) x.Estado <> bdVelsaNor.Estados.EstadosLiquidacion.Conformada And x.Estado <> bdVelsaNor.Estados.EstadosLiquidacion.DESCARTADO) Or c.recaudaciones.Any(Function(x) x.Estado <> bdVelsaNor.Estados.EstadosRecaudacion.Ninguno And Not x.Estado = bdVelsaNor.Estados.EstadosRecaudacion.Descartado) Then
+                .Estado = bdVelsaNor.Estados.EstadosConciliacion.eBloqueado ' pte derivar Incidencia conciliacion No se puede conciliar Existen incidencias sin conciliar
                 Exit Sub
             End If
 
@@ -43,12 +42,12 @@ Partial Public Class Comun
             ' percent of both totals. For example, 1010 collected against 1000 settled gives 10,
             ' which is 1% and 0.99%, so it is accepted with 1.
             If (.Diferencia = 0) OrElse (Math.Abs(.Diferencia) <= MinimoAdmitible) OrElse (Math.Abs(.Diferencia * 100 / .TotalLiquidacion) <= PorcentajeDiferencia And Math.Abs(.Diferencia * 100 / .TotalRecaudacion) <= PorcentajeDiferencia) Then
-                .Estado = 2 'ConciliacionOK 
+                .Estado = bdVelsaNor.Estados.EstadosConciliacion.CerradaSinDiferencias 'ConciliacionOK 
                 ' RecalculaSaldoConciliado counts only reconciliations with this date set.
                 .FechaConformidad = FechaConformidad
                 .ModoConciliacion = 0
             Else
-                .Estado = 12 ' Incidencia de conciliacion,"Error de conciliacion: Diferencia no aceptada"
+                .Estado = bdVelsaNor.Estados.EstadosConciliacion.DiferenciaNoAceptada ' Incidencia de conciliacion,"Error de conciliacion: Diferencia no aceptada"
                 Exit Sub
             End If
 

@@ -83,11 +83,11 @@ Partial Public Class Comun
                         If Not conciliaciones.Any(Function(x) x Is c) Then conciliaciones.Add(c)
                         If c.idFactura IsNot Nothing Then
                             c.Estado = bdVelsaNor.Estados.EstadosConciliacion.Conciliación_facturada
-                            deposito.Estado = bdVelsaNor.Estados.EstadosRecaudaciones.Conciliada
+                            deposito.Estado = bdVelsaNor.Estados.EstadosRecaudacion.Conciliada
                             Errores.Add(New IncidenciaConciliacion With {.id = deposito.idRecaudacion, .FechaContable = deposito.FechaContable, .Tipo = "RECAUDACIÓN", .Incidencia = "Conciliación facturada"})
                         End If
                     Else
-                        Dim c = New bdVelsaNor.conciliaciones With {.FechaCreacion = Ahora, .FechaContable = deposito.FechaContable, .idLiquidador = deposito.idLiquidador, .Estado = bdVelsaNor.Estados.EstadosLiquidaciones.Conciliada}
+                        Dim c = New bdVelsaNor.conciliaciones With {.FechaCreacion = Ahora, .FechaContable = deposito.FechaContable, .idLiquidador = deposito.idLiquidador, .Estado = bdVelsaNor.Estados.EstadosConciliacion.Conforme}
                         ConciliacionesCandidatas.Add(c)
                         bd.conciliaciones.AddObject(c)
                         conciliaciones.Add(c)

@@ -207,7 +207,7 @@ Public Class ucConciliacion
     ''' </summary>
     Friend Shared Sub DarConformidadManualmente(Conc As conciliaciones, FechaConformidad As Date)
         Conc.ModoConciliacion = ModosConciliacion.Manual
-        Conc.Estado = EstadosConciliaciones.Conforme_tecnico
+        Conc.Estado = EstadosConciliacion.Conforme
         Conc.FechaConformidad = FechaConformidad
     End Sub
 

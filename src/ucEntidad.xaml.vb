@@ -105,8 +105,8 @@ Public Class ucEntidad
         gcConciliaciones.ItemsSource = en.conciliaciones.OrderBy(Function(x) x.FechaContable)
         gcTalonarios.ItemsSource = en.talonarios
         ' No member holds these totals; discarded rows (Estado 1) stay out, as in the balances.
-        teTotalLiquidacion.EditValue = en.liquidaciones.Where(Function(x) x.Estado <> 1).Sum(Function(x) x.Importe)
-        teTotalRecaudacion.EditValue = en.recaudaciones.Where(Function(x) x.Estado <> 1).Sum(Function(x) x.Importe)
+        teTotalLiquidacion.EditValue = en.liquidaciones.Where(Function(x) x.Estado <> bdVelsaNor.Estados.EstadosLiquidacion.DESCARTADO).Sum(Function(x) x.Importe)
+        teTotalRecaudacion.EditValue = en.recaudaciones.Where(Function(x) x.Estado <> bdVelsaNor.Estados.EstadosRecaudacion.Descartado).Sum(Function(x) x.Importe)
         Return Estado
 
     End Function

@@ -114,7 +114,7 @@ Public Class ucFacturasPendientes
                 laFactura.ConciliacionesPendientes = (From x In bd.conciliaciones Where x.FechaContable = desdeComprobar And x.Estado <> CInt(EstadosConciliacion.Conforme)).Include("entidades").ToList
                 ' A deposit is still open if it has no reconciliation or its state is anything
                 ' other than 0 or 1.
-                laFactura.RecaudacionesSinConciliar = (From x In bd.Depositos Where (x.FechaContable = desdeComprobar And (x.idConciliacion.HasValue = False Or (x.Estado <> 1 And x.Estado <> 0)))).Include("entidades").ToList
+                laFactura.RecaudacionesSinConciliar = (From x In bd.Depositos Where (x.FechaContable = desdeComprobar And (x.idConciliacion.HasValue = False Or (x.Estado <> CInt(EstadosRecaudacion.Descartado) And x.Estado <> CInt(EstadosRecaudacion.Ninguno))))).Include("entidades").ToList
                 laFactura.LiquidacionesSinConciliar = (From x In bd.liquidaciones Where (x.FechaContable = desdeComprobar And (x.idConciliacion.HasValue = False Or (x.Estado <> CInt(EstadosLiquidacion.Anulada) And x.Estado <> CInt(EstadosLiquidacion.Conformada))))).Include("entidades").ToList
 
                 ' A day with no conforming reconciliations counts as having complications, just

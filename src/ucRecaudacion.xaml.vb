@@ -33,7 +33,7 @@ Partial Public Class ucRecaudacion
             _idRecaudacion = Nothing
             Dim rec As New recaudaciones
             rec.FechaCreacion = Now
-            rec.Estado = EstadosFacturas.Ninguno
+            rec.Estado = EstadosRecaudacion.Ninguno
 
             gcIncidencias.ItemsSource = rec.incidenciaslecturasrecaudaciones
 
@@ -272,7 +272,7 @@ Partial Public Class ucRecaudacion
                 End If
             Case EstadosAplicacion.Nuevo
                 ' A new record always starts in state Ninguno.
-                rec.Estado = EstadosFacturas.Ninguno
+                rec.Estado = EstadosRecaudacion.Ninguno
 
         End Select
 

@@ -21,7 +21,7 @@ Public Class ucRetiradaEfectivo
 
 	Private _idRecaudacion As Integer?
 	Dim idConcant, idConcAct As Integer?
-	Dim EstadoAGuardar As bdVelsaNor.Estados.EstadosRecaudacion = 0
+	Dim EstadoAGuardar As bdVelsaNor.Estados.EstadosRecaudacion = bdVelsaNor.Estados.EstadosRecaudacion.Ninguno
 
 #Region "Eventos Principales"
 	Public Overrides Function EstableceDCPrincipal(Optional ByVal Background As Boolean = False, Optional ByVal FuerzaNuevo As Boolean = False, Optional ByVal Refrescar As Boolean = False) As tsWPF.EstadosAplicacion
