@@ -75,8 +75,8 @@ Public Class ucConciliaciones
     End Function
 
     ''' <summary>
-    ''' A failed query is retried, for four attempts in all. If all of them fail, the empty list is
-    ''' returned and no error reaches the caller.
+    ''' A failed query is retried, for four attempts in all. The fourth failure is thrown to the
+    ''' caller, which shows it.
     ''' </summary>
     Function ObtieneConciliaciones(ByRef DataContext As Object, BackGround As Boolean, TextoBusqueda As String, FechaInicio As Date?, FechaFin As Date?, SoloPendientes As Boolean) As List(Of conciliaciones)
         Dim Datos As IQueryable(Of conciliaciones)

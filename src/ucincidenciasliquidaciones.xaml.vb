@@ -62,9 +62,8 @@ Public Class ucincidenciasliquidaciones
     End Function
 
     ''' <summary>
-    ''' Runs the query up to four times: each failure bumps the counter, and the fourth one ends the
-    ''' loop with whatever Lista holds, an empty list unless ToList had finished. Errors are never
-    ''' passed to the caller.
+    ''' Runs the query up to four times: each failure bumps the counter, and the fourth one is thrown
+    ''' to the caller, which shows it.
     ''' </summary>
     Public Function Obtieneincidenciaslecturasliquidaciones(ByRef DataContext As Object, BackGround As Boolean, TextoBusqueda As String, FechaInicio As Date?, FechaFin As Date?, SoloPendientes As Boolean) As List(Of incidenciaslecturasliquidaciones)
         Dim query As IQueryable(Of incidenciaslecturasliquidaciones)
