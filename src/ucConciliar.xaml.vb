@@ -3,7 +3,6 @@ Imports System.Windows
 Imports System.ComponentModel
 Imports System.Windows.Threading
 
-Imports bd = bdVelsaNor.velsanorEntities
 Imports bdr = bdRecaudacion.recaudacionEntities
 
 Imports DevExpress.Xpf.Grid

@@ -1,6 +1,5 @@
 Imports DevExpress.Xpf.Core
 Imports DevExpress.Xpf.Editors
-Imports bd = bdVelsaNor.Utilidades
 Imports System.Data.Entity
 Imports DevExpress.Xpf.Grid
 Public Class ucFactura

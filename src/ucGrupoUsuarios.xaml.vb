@@ -5,13 +5,12 @@ Imports DevExpress.Xpf.Grid
 Imports DevExpress.Xpf.Printing
 Imports DevExpress.Printing.Core
 Imports System.Drawing.Printing
-Imports bd = bdVelsaNor
 Imports System.ComponentModel
 Imports System.Data.Entity.Validation
 
 Public Class ucGrupoUsuarios
 
-    Dim bd As bd.velsanorEntities
+    Dim bd As bdVelsaNor.velsanorEntities
 
     Private _idGrupo As Integer?
     Sub New(ByVal idGrupo As Integer?)
@@ -36,7 +35,7 @@ Public Class ucGrupoUsuarios
             Else
                 ' Assumes DataContext holds a gruposusuarios; for group 7 this gives
                 ' "GrupoUsuario.7".
-                Return "GrupoUsuario." & CType(DataContext, bd.gruposusuarios).idGrupo.ToString
+                Return "GrupoUsuario." & CType(DataContext, bdVelsaNor.gruposusuarios).idGrupo.ToString
             End If
         End Get
     End Property
@@ -90,7 +89,7 @@ Public Class ucGrupoUsuarios
 
 
     Private Sub ucGrupoUsuarios_DespuesGuardar(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, OpcionGuardado As Integer) Handles Me.DespuesGuardar
-        Dim registro As bd.gruposusuarios = DataContext
+        Dim registro As bdVelsaNor.gruposusuarios = DataContext
         ' Keeps the saved group's id so the next EstableceDCPrincipal reloads this record instead
         ' of building a new one.
         _idGrupo = registro.idGrupo
@@ -105,10 +104,10 @@ Public Class ucGrupoUsuarios
         ' This local hides the control's Estado property; the value is only returned here, not
         ' stored.
         Dim Estado As EstadosAplicacion
-        Dim itm As bd.gruposusuarios
+        Dim itm As bdVelsaNor.gruposusuarios
 
         If FuerzaNuevo OrElse Not _idGrupo.HasValue Then
-            itm = New bd.gruposusuarios
+            itm = New bdVelsaNor.gruposusuarios
             DataContext = itm
 
             ' Cleared so that a forced new record is not tied to the group shown before.

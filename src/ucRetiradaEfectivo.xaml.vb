@@ -5,7 +5,6 @@ Imports DevExpress.Xpf.Printing
 Imports DevExpress.XtraPrinting
 Imports DevExpress.XtraReports.UI
 Imports GestionVelsaNor.Comun
-Imports bd = bdVelsaNor
 
 Public Class ucRetiradaEfectivo
 	Dim bd As bdVelsaNor.velsanorEntities
@@ -123,17 +122,17 @@ Public Class ucRetiradaEfectivo
 		' prefix.
 		Select Case Celda.Column.FieldName.ToLower().Replace("recaudacion.", "")
 			Case "idrecaudacion"
-				Dim id As Integer = CType(gcRecaudaciones.CurrentItem, bd.V_Recaudaciones).Recaudacion.idRecaudacion
+				Dim id As Integer = CType(gcRecaudaciones.CurrentItem, bdVelsaNor.V_Recaudaciones).Recaudacion.idRecaudacion
 				Dim ap As New ucRecaudacion(id)
 				AbrirAP(ap, "")
 
 			Case "idconciliacion"
 				' Value requires the collection to have a reconciliation.
-				Dim id As Integer = CType(gcRecaudaciones.CurrentItem, bd.V_Recaudaciones).Recaudacion.idConciliacion.Value
+				Dim id As Integer = CType(gcRecaudaciones.CurrentItem, bdVelsaNor.V_Recaudaciones).Recaudacion.idConciliacion.Value
 				Dim ap As New ucConciliacion(id)
 				AbrirAP(ap, "")
 			Case "nombreentidad", "numeroconductor"
-				Dim id As Integer = CType(gcRecaudaciones.CurrentItem, bd.V_Recaudaciones).Recaudacion.idLiquidador.Value
+				Dim id As Integer = CType(gcRecaudaciones.CurrentItem, bdVelsaNor.V_Recaudaciones).Recaudacion.idLiquidador.Value
 				Dim ap As New ucEntidad(id)
 				AbrirAP(ap, "")
 		End Select

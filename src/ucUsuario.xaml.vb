@@ -1,8 +1,6 @@
-Imports bd = bdVelsaNor
-
 Public Class ucUsuario
 
-    Dim bd As bd.velsanorEntities
+    Dim bd As bdVelsaNor.velsanorEntities
 
     Private _idUsuario As Integer?
     Sub New(ByVal idUsuario As Integer?)
@@ -15,7 +13,7 @@ Public Class ucUsuario
             If Estado = EstadosAplicacion.Insertar Then
                 Return "Usuario.Nuevo"
             Else
-                Return "Usuario." & CType(DataContext, bd.usuarios).idUsuario.ToString
+                Return "Usuario." & CType(DataContext, bdVelsaNor.usuarios).idUsuario.ToString
             End If
         End Get
     End Property
@@ -46,14 +44,14 @@ Public Class ucUsuario
     End Sub
 
     Private Sub ucUsuario_DespuesGuardar(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, OpcionGuardado As Integer) Handles Me.DespuesGuardar
-        _idUsuario = CType(DataContext, bd.usuarios).idUsuario
+        _idUsuario = CType(DataContext, bdVelsaNor.usuarios).idUsuario
     End Sub
 
     Public Overrides Function EstableceDCPrincipal(Optional ByVal Background As Boolean = False,
                Optional ByVal FuerzaNuevo As Boolean = False, Optional ByVal Refrescar As Boolean = False) As EstadosAplicacion
         If FuerzaNuevo OrElse Not _idUsuario.HasValue Then
             _idUsuario = Nothing
-            DataContext = New bd.usuarios
+            DataContext = New bdVelsaNor.usuarios
             Return EstadosAplicacion.Insertar
         End If
         DataContext = bd.usuarios.First(Function(x) x.idUsuario = _idUsuario.Value)
