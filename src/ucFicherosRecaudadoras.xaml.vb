@@ -54,13 +54,13 @@ Partial Public Class ucFicherosRecaudadoras
     Public Overrides Function EstableceDCPrincipal(Optional ByVal Background As Boolean = False, Optional ByVal FuerzaNuevo As Boolean = False, Optional ByVal Refrescar As Boolean = False) As tsWPF.EstadosAplicacion
         ' Only background loads query here. A foreground search starts from the Buscar button.
         If Background Then
-            ObtieneficherosrecaudadorasAsync(bd, Background)
+            ObtieneFicherosRecaudadorasAsync(bd, Background)
         End If
 
         Return EstadosAplicacion.Lectura
     End Function
 
-    Public Function Obtieneficherosrecaudadoras(ByRef DataContext As Object, ByVal BackGround As Boolean, ByVal TextoBusqueda As String, ByVal FechaInicio As Date?, ByVal FechaFin As Date?) As List(Of ficherosrecaudadoras)
+    Public Function ObtieneFicherosRecaudadoras(ByRef DataContext As Object, ByVal BackGround As Boolean, ByVal TextoBusqueda As String, ByVal FechaInicio As Date?, ByVal FechaFin As Date?) As List(Of ficherosrecaudadoras)
 
         Dim ficherosrecaudadoras As IQueryable(Of ficherosrecaudadoras)
         Dim ficherosrecaudadorasList As New List(Of ficherosrecaudadoras)
@@ -110,7 +110,7 @@ Partial Public Class ucFicherosRecaudadoras
     ''' Async Sub, so callers cannot await it. Every error is caught here and shown in a message
     ''' box.
     ''' </summary>
-    Public Async Sub ObtieneficherosrecaudadorasAsync(ByVal bd As bdVelsaNor.velsanorEntities, ByVal Background As Boolean)
+    Public Async Sub ObtieneFicherosRecaudadorasAsync(ByVal bd As bdVelsaNor.velsanorEntities, ByVal Background As Boolean)
         Try
             Dim ficherosrecaudadorasList As New List(Of ficherosrecaudadoras)
             Dim TextoBusqueda As String = tsl5.Extensiones.ObjetExtensions.ObjetoNothingAVacio(teBusqueda.EditValue)
@@ -124,12 +124,12 @@ Partial Public Class ucFicherosRecaudadoras
                 ' The query runs off the UI thread. The search text and dates are therefore read
                 ' from the controls beforehand, and the grid is only filled after the Await.
                 Await Task.Run(Sub()
-                                   ficherosrecaudadorasList = Obtieneficherosrecaudadoras(bd, Background, TextoBusqueda, FechaInicio, FechaFin)
+                                   ficherosrecaudadorasList = ObtieneFicherosRecaudadoras(bd, Background, TextoBusqueda, FechaInicio, FechaFin)
                                End Sub)
             Else
                 If Not DXSplashScreen.IsActive Then DXSplashScreen.Show(Of tsWPF.SplashScreenJalberen)(WindowStartupLocation.CenterScreen, Nothing, SplashScreenClosingMode.Default)
                 DXSplashScreen.SetState("Buscando ficherosrecaudadoras Emitidas ...")
-                ficherosrecaudadorasList = Obtieneficherosrecaudadoras(bd, Background, TextoBusqueda, FechaInicio, FechaFin)
+                ficherosrecaudadorasList = ObtieneFicherosRecaudadoras(bd, Background, TextoBusqueda, FechaInicio, FechaFin)
             End If
 
             gc.ItemsSource = ficherosrecaudadorasList
@@ -180,14 +180,14 @@ Partial Public Class ucFicherosRecaudadoras
     End Sub
 
     Private Sub btBuscar_Click(sender As Object, e As RoutedEventArgs) Handles btBuscar.Click
-        ObtieneficherosrecaudadorasAsync(bd, False)
+        ObtieneFicherosRecaudadorasAsync(bd, False)
     End Sub
 
     Private Sub ucFicherosRecaudadoras_ImprimirPlantilla(sender As Object, e As ItemClickEventArgs, idPlantilla As Integer) Handles Me.ImprimirPlantilla
 
         ' A value of 0 or less means no template was chosen.
         If idPlantilla > 0 Then
-            Dim ficherosrecaudadoras As List(Of ficherosrecaudadoras) = ObtieneficherosrecaudadorasSeleccionadas(True)
+            Dim ficherosrecaudadoras As List(Of ficherosrecaudadoras) = ObtieneFicherosRecaudadorasSeleccionadas(True)
 
             Comun.MuestraImpresos(bd, idPlantilla, ficherosrecaudadoras, Comun.dg, ApCabLin.dm.DockController, "", Nothing, False)
         Else
@@ -195,7 +195,7 @@ Partial Public Class ucFicherosRecaudadoras
         End If
     End Sub
 
-    Private Function ObtieneficherosrecaudadorasSeleccionadas(Optional ByVal UsarAgrupamiento As Boolean = False) As List(Of ficherosrecaudadoras)
+    Private Function ObtieneFicherosRecaudadorasSeleccionadas(Optional ByVal UsarAgrupamiento As Boolean = False) As List(Of ficherosrecaudadoras)
         Return gc.ElementosSeleccionados.Cast(Of ficherosrecaudadoras)().ToList()
     End Function
 End Class

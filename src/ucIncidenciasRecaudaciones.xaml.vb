@@ -60,12 +60,12 @@ Public Class ucIncidenciasRecaudaciones
         ' Data is loaded here only on the background path. The state is Modificando either
         ' way.
         If Background Then
-            ObtieneincidenciaslecturasrecaudacionesAsync(bd, Background)
+            ObtieneIncidenciasLecturasRecaudacionesAsync(bd, Background)
         End If
         Return tsWPF.EstadosAplicacion.Modificando
     End Function
 
-    Public Async Sub ObtieneincidenciaslecturasrecaudacionesAsync(bd As bdVelsaNor.velsanorEntities, Background As Boolean)
+    Public Async Sub ObtieneIncidenciasLecturasRecaudacionesAsync(bd As bdVelsaNor.velsanorEntities, Background As Boolean)
         Try
             Dim l As New List(Of bdVelsaNor.incidenciaslecturasrecaudaciones)
             ' Filter values are read here, on the UI thread, before Task.Run, because the
@@ -80,14 +80,14 @@ Public Class ucIncidenciasRecaudaciones
                 ' even after an error.
                 ContenedorAplicacion.IsEnabled = False
                 Await Task.Run(Sub()
-                                   l = Obtieneincidenciaslecturasrecaudaciones(bd, Background, TextoBusqueda, FechaInicio, FechaFin, SoloPendientes)
+                                   l = ObtieneIncidenciasLecturasRecaudaciones(bd, Background, TextoBusqueda, FechaInicio, FechaFin, SoloPendientes)
                                End Sub)
             Else
                 If DevExpress.Xpf.Core.DXSplashScreen.IsActive = False Then
                     DevExpress.Xpf.Core.DXSplashScreen.Show(Of tsWPF.SplashScreenJalberen)(WindowStartupLocation:=WindowStartupLocation.CenterScreen)
                 End If
                 DevExpress.Xpf.Core.DXSplashScreen.SetState("Buscando Incidencias en Lectura Máquinas Contadoras ...")
-                l = Obtieneincidenciaslecturasrecaudaciones(bd, Background, TextoBusqueda, FechaInicio, FechaFin, SoloPendientes)
+                l = ObtieneIncidenciasLecturasRecaudaciones(bd, Background, TextoBusqueda, FechaInicio, FechaFin, SoloPendientes)
             End If
 
             ' After the Await, this runs back on the UI thread, so the grid can be bound here.
@@ -106,7 +106,7 @@ Public Class ucIncidenciasRecaudaciones
         End Try
     End Sub
 
-    Public Function Obtieneincidenciaslecturasrecaudaciones(ByRef DataContext As Object, BackGround As Boolean, TextoBusqueda As String, FechaInicio As Date?, FechaFin As Date?, SoloPendientes As Boolean) As List(Of bdVelsaNor.incidenciaslecturasrecaudaciones)
+    Public Function ObtieneIncidenciasLecturasRecaudaciones(ByRef DataContext As Object, BackGround As Boolean, TextoBusqueda As String, FechaInicio As Date?, FechaFin As Date?, SoloPendientes As Boolean) As List(Of bdVelsaNor.incidenciaslecturasrecaudaciones)
         Dim Datos As IQueryable(Of bdVelsaNor.incidenciaslecturasrecaudaciones)
         Dim Lista As New List(Of bdVelsaNor.incidenciaslecturasrecaudaciones)
         Dim Intentos As Integer
@@ -179,7 +179,7 @@ Public Class ucIncidenciasRecaudaciones
 
 
     Private Sub btBuscar_Click(sender As Object, e As RoutedEventArgs) Handles btBuscar.Click
-        ObtieneincidenciaslecturasrecaudacionesAsync(bd, False)
+        ObtieneIncidenciasLecturasRecaudacionesAsync(bd, False)
     End Sub
 
 
@@ -217,7 +217,7 @@ Public Class ucIncidenciasRecaudaciones
                     bd.SaveChanges()
                     ' With Background False this method has no Await, so the reload finishes
                     ' before this handler returns.
-                    ObtieneincidenciaslecturasrecaudacionesAsync(bd, False)
+                    ObtieneIncidenciasLecturasRecaudacionesAsync(bd, False)
 
             End Select
 

@@ -56,7 +56,7 @@ Public Class ucincidenciasliquidaciones
     End Sub
     Public Overrides Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False, Optional Refrescar As Boolean = False) As EstadosAplicacion
         If Background Then
-            ObtieneincidenciaslecturasliquidacionesAsync(bd, Background)
+            ObtieneIncidenciasLecturasLiquidacionesAsync(bd, Background)
         End If
         Return EstadosAplicacion.Cargado
     End Function
@@ -65,7 +65,7 @@ Public Class ucincidenciasliquidaciones
     ''' Runs the query up to four times: each failure bumps the counter, and the fourth one is thrown
     ''' to the caller, which shows it.
     ''' </summary>
-    Public Function Obtieneincidenciaslecturasliquidaciones(ByRef DataContext As Object, BackGround As Boolean, TextoBusqueda As String, FechaInicio As Date?, FechaFin As Date?, SoloPendientes As Boolean) As List(Of incidenciaslecturasliquidaciones)
+    Public Function ObtieneIncidenciasLecturasLiquidaciones(ByRef DataContext As Object, BackGround As Boolean, TextoBusqueda As String, FechaInicio As Date?, FechaFin As Date?, SoloPendientes As Boolean) As List(Of incidenciaslecturasliquidaciones)
         Dim query As IQueryable(Of incidenciaslecturasliquidaciones)
         Dim Lista As New List(Of incidenciaslecturasliquidaciones)
         Dim intentos = 0
@@ -122,7 +122,7 @@ Public Class ucincidenciasliquidaciones
         Return Lista
     End Function
 
-    Public Async Sub ObtieneincidenciaslecturasliquidacionesAsync(bd As velsanorEntities, Background As Boolean)
+    Public Async Sub ObtieneIncidenciasLecturasLiquidacionesAsync(bd As velsanorEntities, Background As Boolean)
         Try
             Dim Lista As New List(Of incidenciaslecturasliquidaciones)
             ' Editor values are read here on the UI thread, because WPF controls can't be touched
@@ -135,13 +135,13 @@ Public Class ucincidenciasliquidaciones
                 ' Blocks the container while the background query runs. The Finally turns it back
                 ' on in both paths.
                 ContenedorAplicacion.IsEnabled = False
-                Await Task.Run(Sub() Lista = Obtieneincidenciaslecturasliquidaciones(bd, Background, TextoBusqueda, FechaInicio, FechaFin, SoloPendientes))
+                Await Task.Run(Sub() Lista = ObtieneIncidenciasLecturasLiquidaciones(bd, Background, TextoBusqueda, FechaInicio, FechaFin, SoloPendientes))
             Else
                 If Not DXSplashScreen.IsActive Then
                     DXSplashScreen.Show(Of SplashScreenJalberen)()
                 End If
                 DXSplashScreen.SetState("Buscando Facturas Emitidas ...")
-                Lista = Obtieneincidenciaslecturasliquidaciones(bd, Background, TextoBusqueda, FechaInicio, FechaFin, SoloPendientes)
+                Lista = ObtieneIncidenciasLecturasLiquidaciones(bd, Background, TextoBusqueda, FechaInicio, FechaFin, SoloPendientes)
             End If
             gc.ItemsSource = Lista
             Me.DataContext = Lista
@@ -174,7 +174,7 @@ Public Class ucincidenciasliquidaciones
 
 
     Private Sub btBuscar_Click(sender As Object, e As RoutedEventArgs) Handles btBuscar.Click
-        ObtieneincidenciaslecturasliquidacionesAsync(bd, False)
+        ObtieneIncidenciasLecturasLiquidacionesAsync(bd, False)
     End Sub
 
     Private Sub cbSoloPendientes_EditValueChanged(sender As Object, e As EditValueChangedEventArgs) Handles cbSoloPendientes.EditValueChanged
@@ -215,7 +215,7 @@ Public Class ucincidenciasliquidaciones
                     bd.SaveChanges()
                     ' Foreground refresh with no Await inside, so it runs to the end before this
                     ' Finally.
-                    ObtieneincidenciaslecturasliquidacionesAsync(bd, False)
+                    ObtieneIncidenciasLecturasLiquidacionesAsync(bd, False)
                 Catch ex As Exception
                     If DXSplashScreen.IsActive Then
                         DXSplashScreen.Close()
