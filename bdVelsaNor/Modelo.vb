@@ -16,11 +16,6 @@ Namespace bdVelsaNor
 
         Private Shared ReadOnly Espacio As New Lazy(Of MetadataWorkspace)(Function() Modelos.Construye(AddressOf Configura))
 
-        ' Needs no connection string: callers replace it with Utilidades.NuevaConexion.
-        Public Sub New()
-            Me.New(Modelos.Conexion(Espacio.Value, ""))
-        End Sub
-
         Friend Sub New(cfg As BBDD)
             Me.New(Modelos.Conexion(Espacio.Value, Modelos.Cadena(cfg)))
         End Sub
